@@ -1,0 +1,55 @@
+Partial Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents numAPosX As NumericUpDown
+    Friend WithEvents butPicPositions As Button
+    Friend WithEvents Label16 As Label
+    Friend WithEvents cmbPlaceOn As ComboBox
+    Friend WithEvents cmbMeasurement As ComboBox
+    Friend WithEvents Label13 As Label
+    Friend WithEvents Label15 As Label
+    Friend WithEvents cmbBoxSize As ComboBox
+    Friend WithEvents cmbProbeType As ComboBox
+    Friend WithEvents Label14 As Label
+    Friend WithEvents Label12 As Label
+    Friend WithEvents Label11 As Label
+    Friend WithEvents Label17 As Label
+    Friend WithEvents Label10 As Label
+    Friend WithEvents Label9 As Label
+    Friend WithEvents Label8 As Label
+    Friend WithEvents txtStartAfterStep As TextBox
+    Friend WithEvents chkStartAfterStep As CheckBox
+    Friend WithEvents Label19 As Label
+    Friend WithEvents Label18 As Label
+    Friend WithEvents txtMaxScaleY As TextBox
+    Friend WithEvents txtMinScaleY As TextBox
+    Friend WithEvents Label20 As Label
+    Friend WithEvents numRefractiveIndex As NumericUpDown
+    Friend WithEvents chkProbeOn1 As CheckBox
+    Friend WithEvents Label21 As Label
+    Friend WithEvents numRunningWindow As NumericUpDown
+    Friend WithEvents grpProbe2 As GroupBox
+    Friend WithEvents Label22 As Label
+    Friend WithEvents numRunningWindow2 As NumericUpDown
+    Friend WithEvents chkProbeOn2 As CheckBox
+    Friend WithEvents txtStartAfterStep2 As TextBox
+    Friend WithEvents chkStartAfterStep2 As CheckBox
+    Friend WithEvents Label23 As Label
+    Friend WithEvents Label24 As Label
+    Friend WithEvents txtMaxScaleY2 As TextBox
+    Friend WithEvents txtMinScaleY2 As TextBox
+    Friend WithEvents radFullScale2 As RadioButton
+    Friend WithEvents radRunningScale2 As RadioButton
+    Friend WithEvents chkAutoScaleY2 As CheckBox
+    Friend WithEvents chkAutoScaleX2 As CheckBox
+    Friend WithEvents numBPosY2 As NumericUpDown
+    Friend WithEvents numAPosY2 As NumericUpDown
+    Friend WithEvents numBPosX2 As NumericUpDown
+    Friend WithEvents numAPosX2 As NumericUpDown
+    Friend WithEvents butPicPositions2 As Button
+    Friend WithEvents Label25 As Label
+    Friend WithEvents cmbPlaceOn2 As ComboBox
+    Friend WithEvents cmbMeasurement2 As ComboBox
+    Friend WithEvents Label26 As Label
+    Friend WithEvents Label27 As Label
+End Class

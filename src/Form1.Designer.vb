@@ -1,0 +1,56 @@
+Partial Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents tabMainFunctions As TabControl
+    Friend WithEvents tabColorScheme As TabPage
+    Friend WithEvents txtCurrentColorScheme As TextBox
+    Friend WithEvents lblCurrentCOlorScheme As Label
+    Friend WithEvents lblColorSchemeEditor As Label
+    Friend WithEvents btnColor5 As Button
+    Friend WithEvents btnColor4 As Button
+    Friend WithEvents btnColor3 As Button
+    Friend WithEvents btnCOlor2 As Button
+    Friend WithEvents btnColor1 As Button
+    Friend WithEvents lblColorPicker As Label
+    Friend WithEvents Panel2 As Panel
+    Friend WithEvents pnlScheme As Panel
+    Friend WithEvents btnSaveAsColorScheme As Button
+    Friend WithEvents btnSaveCurrentScheme As Button
+    Friend WithEvents tabConfiguration As TabPage
+    Friend WithEvents tabProbeList As TabPage
+    Friend WithEvents tabOutput As TabPage
+    Friend WithEvents tabViewer As TabPage
+    Friend WithEvents ListView1 As ListView
+    Friend WithEvents MenuStrip1 As MenuStrip
+    Friend WithEvents itemFile As ToolStripMenuItem
+    Friend WithEvents NewToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents OpenToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents SaveToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ExitToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents lblSchemeFolder As Label
+    Friend WithEvents btnLoadScheme As Button
+    Friend WithEvents lblType As Label
+    Friend WithEvents radSchemeTypeIntensity As RadioButton
+    Friend WithEvents radSchemeTypeField As RadioButton
+    Friend WithEvents btbChooseFFolder As Button
+    Friend WithEvents txtSchemeFolder As TextBox
+    Friend WithEvents btnColor7 As Button
+    Friend WithEvents btnColor6 As Button
+    Friend WithEvents lblProjectName As Label
+    Friend WithEvents txtProjectName As TextBox
+    Friend WithEvents txtRootFolder As TextBox
+    Friend WithEvents lblRootFolder As Label
+    Friend WithEvents btnBrowseRoot As Button
+    Friend WithEvents btnSaveAs As Button
+    Friend WithEvents grpSceneProperties As GroupBox
+    Friend WithEvents txtDampingEdgeSize As TextBox
+    Friend WithEvents chkUseImageSources As CheckBox
+    Friend WithEvents chkDampingEdge As CheckBox
+    Friend WithEvents btnLoadSceneImage As Button
+    Friend WithEvents lblImageNameAndSize As Label
+    Friend WithEvents Label1 As Label
+    Friend WithEvents lblPix As Label
+    Friend WithEvents lblX As Label
+    Friend WithEvents txtYsize As TextBox
+    Friend WithEvents txtXSize As TextBox
+End Class
