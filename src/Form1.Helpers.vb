@@ -42,4 +42,12 @@ Partial Public Class Form1
         End While
     End Sub
 
+    ''' <summary>
+    ''' The files in folder and its sub-folders; 0 when the folder is missing.
+    ''' </summary>
+    Private Shared Function CountFilesIn(folder As String) As Integer
+        If Not Directory.Exists(folder) Then Return 0
+        Return Directory.GetFiles(folder, "*", SearchOption.AllDirectories).Length
+    End Function
+
 End Class
