@@ -14,7 +14,7 @@ Partial Public Class Form1
 #Region "Color scheme editor"
 
     ' ---- Editor state ----
-    Private ReadOnly _schemes As New List(Of ColorScheme)
+    Private _schemes As New List(Of ColorScheme)
     Private _schemeIndexByPath As Dictionary(Of String, Integer)
     Private _selectedStop As Integer = -1
     Private _loadingScheme As Boolean
@@ -27,7 +27,7 @@ Partial Public Class Form1
     Private _ThumbnailIndex As Integer
     'Instance of preview colorscheme
     Private _PreviewColorScheme As ColorScheme
-    Private _CurrentSimulation As Simulation
+    Private _CurrentSimulation As SimulationRunner
 
     ' ---- List sorting ----
     ' Sort state of the project list (0 = name, otherwise date)
@@ -798,7 +798,7 @@ Partial Public Class Form1
 
     Private Function BuildProjectEntries() As List(Of ProjectListEntry)
         Dim entries As New List(Of ProjectListEntry)
-        For Each name In ProjectStore.ListProjects(_settings.ProjectRoot)
+        For Each name As String In ProjectStore.ListProjects(_settings.ProjectRoot)
             Dim folder = ProjectStore.FolderPathFor(_settings.ProjectRoot, name)
             ' Use the configuration file's date if it exists, otherwise the folder's
             Dim configFile = Path.Combine(folder, "configuration.json")

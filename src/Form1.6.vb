@@ -857,6 +857,33 @@ Partial Public Class Form1
         ToolStripStatusLabel1.ToolTipText = msg
     End Sub
 
+    ' The runner raises its events on its worker thread: each handler posts its work to the UI
+    ' thread, with the runner that raised it.
+    Private Sub runner_ProgressChanged(stepsDone As Integer, totalSteps As Integer)
+        Dim runner = _runner
+        PostToUi(Sub() ShowProgress(runner, stepsDone, totalSteps))
+    End Sub
+
+    Private Sub runner_EngineReady(description As String, note As String)
+        Dim runner = _runner
+        PostToUi(Sub() ShowEngine(runner, description, note))
+    End Sub
+
+    Private Sub runner_ProbesUpdated(update As ProbeUpdate)
+        Dim runner = _runner
+        PostToUi(Sub() ShowProbeSamples(runner, update))
+    End Sub
+
+    Private Sub runner_PreviewReady(isField As Boolean, frame As Bitmap)
+        Dim runner = _runner
+        PostToUi(Sub() ShowPreview(runner, isField, frame))
+    End Sub
+
+    Private Sub runner_Finished(result As SimulationResult)
+        Dim runner = _runner
+        PostToUi(Sub() OnSimulationFinished(runner, result))
+    End Sub
+
 #End Region 'Run control
 
 End Class

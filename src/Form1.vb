@@ -70,6 +70,23 @@ Partial Public Class Form1
     Private Const FVM_ICON = 1
     Private Const FVM_DETAILS = 4
 
+    Public Sub New()
+        InitializeComponent()
+        ' The fields that the code reads before any project is open.
+        _sceneTip = New ToolTip()
+        _probeTraces = New List(Of ProbeTrace)
+        _sourceRandom = New Random()
+        _simStatus = ""
+        _fieldVideoFile = ""
+        _intensityVideoFile = ""
+        _scene = New SceneSettings()
+        _simulation = New SimulationSettings()
+        _probes = NewProbeList()
+        _sources = New List(Of SourceSettings)
+        _editing = New SourceSettings()
+        _currentSourceIndex = -1
+    End Sub
+
     'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer
 
