@@ -71,7 +71,10 @@ Partial Public Class Form1
     Private Const FVM_DETAILS = 4
 
     Public Sub New()
+        ' The designer's values are no user edits: the handlers ignore them as they do while loading.
+        _loadingScene = True : _loadingSim = True : _loadingProbe = True : _loadingSource = True
         InitializeComponent()
+        _loadingScene = False : _loadingSim = False : _loadingProbe = False : _loadingSource = False
         ' The fields that the code reads before any project is open.
         _sceneTip = New ToolTip()
         _probeTraces = New List(Of ProbeTrace)
