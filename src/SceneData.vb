@@ -6,9 +6,11 @@
 Friend NotInheritable Class SceneData
     ''' <summary>
     ''' The damping that blue 255 stands for, as the share of the velocity a step removes. The
-    ''' outermost cells of a damping edge get the same.
+    ''' outermost cells of a damping edge get the same. Removing all of it (1) makes the outer
+    ''' cells hold the wave back instead of absorbing it; with a 64 px edge 0.3 left the least
+    ''' energy of the values tried.
     ''' </summary>
-    Private Const HeavyDamping As Single = 1.0F
+    Private Const HeavyDamping As Single = 0.3F
 
     ''' <summary>The refractive index of a pixel with red exactly 0, which acts as a mirror.</summary>
     Private Const MirrorRefractiveIndex As Double = 1000.0
@@ -63,6 +65,7 @@ Friend NotInheritable Class SceneData
                 ' Example: red 150 gives n = 1.5 and c² = 0.444; red 40 counts as 100, n = 1.
                 Dim n As Double = If(red = 0, MirrorRefractiveIndex, Math.Max(red, 100) / 100.0)
                 c2(i) = CSng(1.0 / (n * n))
+                ' Example: blue 255 keeps 0.7 of the velocity per step, blue 0 all of it.
                 d(i) = 1.0F - HeavyDamping * blue / 255.0F
                 If useSources AndAlso green > 0 Then
                     xs.Add(x)
@@ -114,7 +117,7 @@ Friend NotInheritable Class SceneData
                 Dim distance As Integer = Math.Min(Math.Min(x, width - 1 - x), Math.Min(y, height - 1 - y))
                 If distance >= edge Then Continue For
                 ' Example: edge 4 gives depths 1, 0.75, 0.5, 0.25 from the canvas side inwards,
-                ' and kept shares 0, 0.4375, 0.75, 0.9375 with HeavyDamping 1.
+                ' and kept shares 0.7, 0.83125, 0.925, 0.98125.
                 Dim depth As Single = CSng(edge - distance) / edge
                 Dim kept As Single = 1.0F - HeavyDamping * depth * depth
                 Dim i As Integer = y * width + x
