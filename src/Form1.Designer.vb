@@ -2224,7 +2224,7 @@ Partial Class Form1
         Me.radSchemeTypeField.TabIndex = 21
         Me.radSchemeTypeField.Text = "Field"
         Me.radSchemeTypeIntensity.AutoSize = True
-        Me.radSchemeTypeIntensity.Location = New Point(600, 610)
+        Me.radSchemeTypeIntensity.Location = New Point(640, 610)
         Me.radSchemeTypeIntensity.Name = "radSchemeTypeIntensity"
         Me.radSchemeTypeIntensity.TabIndex = 22
         Me.radSchemeTypeIntensity.Text = "Intensity"
