@@ -2065,12 +2065,14 @@ Partial Class Form1
         Me.pnlPreview.Name = "pnlPreview"
         Me.pnlPreview.Size = New Size(490, 600)
         Me.pnlPreview.TabIndex = 16
+        Me.btnShareWithEditors.Anchor = CType((AnchorStyles.Bottom Or AnchorStyles.Left), AnchorStyles)
         Me.btnShareWithEditors.Location = New Point(874, 630)
         Me.btnShareWithEditors.Name = "btnShareWithEditors"
         Me.btnShareWithEditors.Size = New Size(250, 28)
         Me.btnShareWithEditors.TabIndex = 17
         Me.btnShareWithEditors.Text = "Share with source/probe editors"
         Me.Label57.AutoSize = True
+        Me.Label57.Anchor = CType((AnchorStyles.Bottom Or AnchorStyles.Left), AnchorStyles)
         Me.Label57.Location = New Point(1130, 637)
         Me.Label57.Name = "Label57"
         Me.Label57.Text = "(still images only)"
