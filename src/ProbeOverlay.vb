@@ -22,13 +22,7 @@ Friend NotInheritable Class ProbeOverlay
         Next
         If shown.Count = 0 Then Return
 
-        Using bmp As New Bitmap(w, h, Imaging.PixelFormat.Format32bppArgb)
-            Dim bounds As New Rectangle(0, 0, w, h)
-            ' A 32 bit row holds exactly w values, so the frame copies in and out in one piece.
-            Dim data = bmp.LockBits(bounds, Imaging.ImageLockMode.WriteOnly, Imaging.PixelFormat.Format32bppArgb)
-            Runtime.InteropServices.Marshal.Copy(pixels, 0, data.Scan0, w * h)
-            bmp.UnlockBits(data)
-
+        Using bmp As Bitmap = FrameRenderer.ToBitmap(pixels, w, h)
             Using g As Graphics = Graphics.FromImage(bmp)
                 g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
                 For Each i In shown
@@ -39,7 +33,8 @@ Friend NotInheritable Class ProbeOverlay
                 Next
             End Using
 
-            data = bmp.LockBits(bounds, Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format32bppArgb)
+            ' A 32 bit row holds exactly w values, so the frame copies back in one piece.
+            Dim data = bmp.LockBits(New Rectangle(0, 0, w, h), Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format32bppArgb)
             Runtime.InteropServices.Marshal.Copy(data.Scan0, pixels, 0, w * h)
             bmp.UnlockBits(data)
         End Using
