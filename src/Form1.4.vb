@@ -392,10 +392,11 @@ Partial Public Class Form1
     End Sub
 
     ' Recomputes the shared glowing edges image from the current scene image (to be called on every
-    ' fresh image); the preview overlays are redone as well.
+    ' fresh image); edges exist only while the scene image is in use. The preview overlays are
+    ' redone as well.
     Private Sub UpdateGlowEdgesImage()
         ClearGlowEdgesImage()
-        If _sceneImage IsNot Nothing Then
+        If _scene.UseImage AndAlso _sceneImage IsNot Nothing Then
             _glowEdgesImage = ComputeGlowingEdges(_sceneImage)
         End If
         RefreshPreviewOverlay(_picField, FieldOverlayGain())

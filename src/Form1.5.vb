@@ -39,7 +39,10 @@ Partial Public Class Form1
                                 "Scene image", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Return
             End Try
-            ' Replace scene control image with new image
+            ' Replace scene control image with new image. The mode is the image mode first, so
+            ' ReplaceSceneImage computes its edges ("Load external..." may start from a user
+            ' defined scene).
+            _scene.UseImage = True
             ReplaceSceneImage(img)
 
             'If we have an open project we copy the scene file into the project if it is not already in the project folder.
@@ -51,7 +54,6 @@ Partial Public Class Form1
             End If
             'Save project scene settings to record the new image.
             _scene.ImageFile = SceneSettings.ToStoredPath(startFolder, storedFile)
-            _scene.UseImage = True
         End Using
         'All of this is to enable the calls in ReplaceSceneImage to update the radio buttons etc to the correct values.
         _loadingScene = True

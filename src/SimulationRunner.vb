@@ -470,17 +470,21 @@ Friend NotInheritable Class SimulationRunner
             If sim IsNot Nothing Then
                 Try
                     ' Final frames are rendered after a cancel or failure too, whenever the
-                    ' engine exists. Errors are swallowed so that Finished is still raised.
+                    ' engine exists, each only when the job has its lookup table. Errors are
+                    ' swallowed so that Finished is still raised.
                     Dim frame = New Integer(sim.Width * sim.Height - 1) {}
-                    Dim hasIntensityFrame = sim.IntensityData IsNot Nothing
-                    sim.PrepareFrame(True, hasIntensityFrame)
-                    FrameRenderer.RenderField(sim, _job.FieldLut, CSng(_job.Settings.FieldBrightness),
-                                          frame, sim.Width, sim.Height)
-                    If collector IsNot Nothing Then
-                        ProbeOverlay.Burn(frame, sim.Width, sim.Height, _job.Probes, collector.Traces,
-                                   ProbePlaceOn.Field, totalSteps)
+                    Dim hasFieldFrame = _job.FieldLut IsNot Nothing
+                    Dim hasIntensityFrame = sim.IntensityData IsNot Nothing AndAlso _job.IntensityLut IsNot Nothing
+                    sim.PrepareFrame(hasFieldFrame, hasIntensityFrame)
+                    If hasFieldFrame Then
+                        FrameRenderer.RenderField(sim, _job.FieldLut, CSng(_job.Settings.FieldBrightness),
+                                              frame, sim.Width, sim.Height)
+                        If collector IsNot Nothing Then
+                            ProbeOverlay.Burn(frame, sim.Width, sim.Height, _job.Probes, collector.Traces,
+                                       ProbePlaceOn.Field, totalSteps)
+                        End If
+                        result.LastFieldFrame = FrameRenderer.ToBitmap(frame, sim.Width, sim.Height)
                     End If
-                    result.LastFieldFrame = FrameRenderer.ToBitmap(frame, sim.Width, sim.Height)
                     If hasIntensityFrame Then
                         FrameRenderer.RenderIntensity(sim, _job.IntensityLut, CSng(_job.Settings.IntensityBrightness),
                                                      frame, sim.Width, sim.Height)

@@ -70,4 +70,27 @@ Public Class Form1Tests
             Assert.True(New FileInfo(videos(0)).Length > 1000)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub SceneImageEdgesExistOnlyWhileTheImageIsInUse()
+        Dim project = ProjectStore.Create(_root, "Edges")
+        Using img As New Bitmap(20, 20)
+            img.SetPixel(10, 10, Color.White)
+            img.Save(Path.Combine(project.FolderPath, "scene.png"), Imaging.ImageFormat.Png)
+        End Using
+        Call New SceneSettings With {.ImageFile = "scene.png", .UseImage = False}.ToConfig(project.Config)
+        project.Save()
+        Dim edges = GetType(Form1).GetField("_glowEdgesImage", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+
+        Using form As New Form1()
+            form.Show()
+            Application.DoEvents()
+            form.lstAllProjects.Items(0).Selected = True
+            form.btnLoadProject.PerformClick()
+            Assert.Null(edges.GetValue(form))
+
+            form.radUseSceneImage.Checked = True
+            Assert.NotNull(edges.GetValue(form))
+        End Using
+    End Sub
 End Class

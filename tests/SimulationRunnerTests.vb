@@ -69,6 +69,21 @@ Public Class SimulationRunnerTests
     End Sub
 
     <Fact>
+    Public Sub IntensityOnlyRunKeepsItsLastIntensityFrame()
+        ' As the main window builds it when only the intensity is shown: no field table.
+        Dim job = NewJob(10)
+        job.IntensityLut = job.FieldLut
+        job.FieldLut = Nothing
+        job.FieldVideoPath = ""
+        job.Settings.PreviewIntensity = True
+        Dim result = Run(New SimulationRunner(job))
+
+        Assert.Equal(SimulationStatus.Completed, result.Status)
+        Assert.Null(result.LastFieldFrame)
+        Assert.Equal(New Size(40, 30), result.LastIntensityFrame.Size)
+    End Sub
+
+    <Fact>
     Public Sub CancelEndsTheRunCancelledWithItsVideoClosed()
         Dim runner As New SimulationRunner(NewJob(1000000))
         Dim result = Run(runner, Sub()
