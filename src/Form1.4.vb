@@ -740,16 +740,8 @@ Partial Public Class Form1
 
         _scene.UseImage = ReferenceEquals(rad, radUseSceneImage)
         ' The scene image stays loaded in user defined mode, so its edges can be recomputed from
-        ' it here.
-        If _scene.UseImage Then
-            ' Fresh glowing edges for the scene image.
-            UpdateGlowEdgesImage()
-        Else
-            ' Without a scene image there are no glowing edges to show.
-            ClearGlowEdgesImage()
-            RefreshPreviewOverlay(_picField, FieldOverlayGain())
-            RefreshPreviewOverlay(_picIntensity, IntensityOverlayGain())
-        End If
+        ' it here; without a scene image in use there are no glowing edges to show.
+        UpdateGlowEdgesImage()
 
         UpdateSceneControlState()
         UpdateScenePreview()
