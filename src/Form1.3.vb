@@ -623,6 +623,8 @@ Partial Public Class Form1
         Finally
             _clearingFileListSelection = False
         End Try
+        ' A cleared image selection also turns off the copy button, which works on images only.
+        UpdateCopyToClipboardButton()
 
     End Sub
 
@@ -643,7 +645,7 @@ Partial Public Class Form1
         If _clearingFileListSelection Then Return
         ClearOtherFileListSelections(lstImages)
         ShowOutputPreview(lstImages)
-        ' Only the image list changes the copy button, because the clipboard copy works on images
+        ' The copy button follows the image selection, because the clipboard copy works on images
         ' only.
         UpdateCopyToClipboardButton()
 

@@ -96,8 +96,9 @@ Partial Public Class Form1
         End If
 
         Dim newPath As String = IO.Path.Combine(IO.Path.GetDirectoryName(oldPath), newName)
-        ' File.Move throws when the target exists, so this check gives a clearer message first.
-        If IO.File.Exists(newPath) Then
+        ' File.Move throws when the target exists, so this check gives a clearer message first. A
+        ' change of letter case alone finds the file itself on a case-insensitive file system.
+        If IO.File.Exists(newPath) AndAlso Not String.Equals(newPath, oldPath, StringComparison.OrdinalIgnoreCase) Then
             MessageBox.Show(Me, "A file named '" & newName & "' already exists.", _
                             "Rename video", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return

@@ -541,6 +541,8 @@ Partial Public Class Form1
                 _current.FilePath = newPath
             End If
         Catch ex As Exception
+            ' Unless its new file was written, the scheme keeps the name its file still has.
+            If scheme.FilePath <> newPath Then scheme.Name = oldName
             MessageBox.Show(Me, "The scheme could not be renamed:" & vbCrLf & ex.Message, "Rename color scheme",
                             MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return

@@ -359,7 +359,7 @@ Partial Public Class Form1
                         Return
                     End If
                 Next
-                Thread.Sleep(ThumbWidth)
+                Thread.Sleep(120)
             Next
         Finally
             ' The Shell object is released in Finally so it is also freed on the early return.

@@ -395,11 +395,18 @@ Partial Public Class Form1
         ' Keeps _currentSourceIndex on the same source after the removal shifts later entries down
         ' by one.
         If _currentSourceIndex = index Then
-            ' the source being edited was deleted: go back to an empty editor
+            ' the source being edited was deleted: go back to an empty editor, with no entry
+            ' selected (RefreshSourceList would otherwise select the entry that moved up)
             _currentSourceIndex = -1
             _editing = New SourceSettings()
             ShowSourceInControls(_editing)
             ClearSourceDirty()
+            _syncingSourceList = True
+            Try
+                lstSources.SelectedIndex = -1
+            Finally
+                _syncingSourceList = False
+            End Try
         ElseIf _currentSourceIndex > index Then
             _currentSourceIndex -= 1
         End If
@@ -762,7 +769,7 @@ Partial Public Class Form1
     End Sub
 
     ' when switching to the "Source list" tab, select in the list the source which is
-    ' currently shown in the editor
+    ' currently shown in the editor; unsaved edits in the controls are kept
     Private Sub SyncSourceListSelectionToEditor()
         _syncingSourceList = True
         Try
@@ -774,6 +781,7 @@ Partial Public Class Form1
         Finally
             _syncingSourceList = False
         End Try
+        ReadSourceControls(_editing)
         ShowSourceInControls(_editing)
     End Sub
 

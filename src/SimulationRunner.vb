@@ -31,7 +31,8 @@ Imports System.Threading
 '       that the form takes ownership of, and probe samples that are
 '       not connected to the live simulation.
 '     - The simulation data is only accessed by the worker thread, except
-'       for RenderCurrentFrame, which only renders while the run is paused.
+'       for RenderCurrentFrame, which only renders while the run is paused
+'       and the worker waits at the gate.
 ' -------------------------------------------------------------------
 Friend NotInheritable Class SimulationRunner
     Private Const JpegQuality As Long = 90
@@ -54,11 +55,14 @@ Friend NotInheritable Class SimulationRunner
     Private ReadOnly _gate As New ManualResetEventSlim(True)
 
     ' While the simulation runs, the RENDERER needs access to the live
-    ' wave data to make a visual frame. Because RenderCurrentFrame only
-    ' renders while the gate is closed (paused), the worker thread and the
-    ' renderer are not meant to touch the data at the same time.
+    ' wave data to make a visual frame. RenderCurrentFrame only renders
+    ' while the gate is closed (paused) and it holds _dataLock, which the
+    ' worker holds from the engine's creation to its disposal, except while
+    ' it waits at the gate. So the worker thread and the renderer never touch
+    ' the data at the same time.
     Private _sim As IWaveEngine
     Private _collector As ProbeCollector
+    Private ReadOnly _dataLock As New Object()
 
     ' ----------------- events, in the order things happen -----------------
     Public Event ProgressChanged(stepsDone As Integer, totalSteps As Integer)
@@ -132,38 +136,42 @@ Friend NotInheritable Class SimulationRunner
     ''' <summary>
     '''   Renders one frame of the current simulation on the calling (user-interface) thread, using the exact same
     '''   renderer the video writers use.
-    '''   It only renders while the run is paused (_gate is closed), so no steps
-    '''   happen and no writes to the wave data appear.
+    '''   It only renders while the run is paused (_gate is closed) and the worker
+    '''   waits at the gate, so no steps happen and no writes to the wave data appear.
     '''   It returns Nothing when it is not safe to render right now.
     ''' </summary>
     Public Function RenderCurrentFrame(isField As Boolean, lut As Integer(), brightness As Single) As Bitmap
         ' While the gate is open, the worker may be stepping, so there is no frame.
         If _gate.IsSet Then Return Nothing
-        Dim sim = _sim
-        ' Intensity data exists only when the engine was created with it (recording, intensity
-        ' preview or intensity probes).
-        If sim Is Nothing OrElse (Not isField AndAlso sim.IntensityData Is Nothing) Then Return Nothing
+        ' A step still under way when the run was paused (or the end of the run) is waited for:
+        ' the worker lets go of the lock only at the gate.
+        SyncLock _dataLock
+            Dim sim = _sim
+            ' Intensity data exists only when the engine was created with it (recording, intensity
+            ' preview or intensity probes).
+            If sim Is Nothing OrElse (Not isField AndAlso sim.IntensityData Is Nothing) Then Return Nothing
 
-        Dim w = sim.Width
-        Dim h = sim.Height
-        sim.PrepareFrame(isField, Not isField)
+            Dim w = sim.Width
+            Dim h = sim.Height
+            sim.PrepareFrame(isField, Not isField)
 
-        ' Full simulation resolution, not the scaled preview size.
-        Dim pixels(w * h - 1) As Integer
-        If isField Then
-            FrameRenderer.RenderField(sim, lut, brightness, pixels, w, h)
-            If _collector IsNot Nothing Then
-                ' The overlay time axis spans Settings.Steps, the same span the videos use.
-                ProbeOverlay.Burn(pixels, w, h, _job.Probes, _collector.Traces, ProbePlaceOn.Field, _job.Settings.Steps)
+            ' Full simulation resolution, not the scaled preview size.
+            Dim pixels(w * h - 1) As Integer
+            If isField Then
+                FrameRenderer.RenderField(sim, lut, brightness, pixels, w, h)
+                If _collector IsNot Nothing Then
+                    ' The overlay time axis spans Settings.Steps, the same span the videos use.
+                    ProbeOverlay.Burn(pixels, w, h, _job.Probes, _collector.Traces, ProbePlaceOn.Field, _job.Settings.Steps)
+                End If
+            Else
+                FrameRenderer.RenderIntensity(sim, lut, brightness, pixels, w, h)
+                If _collector IsNot Nothing Then
+                    ProbeOverlay.Burn(pixels, w, h, _job.Probes, _collector.Traces, ProbePlaceOn.Intensity, _job.Settings.Steps)
+                End If
             End If
-        Else
-            FrameRenderer.RenderIntensity(sim, lut, brightness, pixels, w, h)
-            If _collector IsNot Nothing Then
-                ProbeOverlay.Burn(pixels, w, h, _job.Probes, _collector.Traces, ProbePlaceOn.Intensity, _job.Settings.Steps)
-            End If
-        End If
 
-        Return FrameRenderer.ToBitmap(pixels, w, h)
+            Return FrameRenderer.ToBitmap(pixels, w, h)
+        End SyncLock
     End Function
 
     ' ====================== the simulation thread ======================
@@ -183,6 +191,7 @@ Friend NotInheritable Class SimulationRunner
         Dim sim As IWaveEngine = Nothing
         Dim collector As ProbeCollector = Nothing
         Dim totalSteps As Integer = 0
+        Dim dataLockTaken As Boolean = False
 
         Try
             ' ------------------------------------------------------------------------------
@@ -231,7 +240,8 @@ Friend NotInheritable Class SimulationRunner
             sim = WaveEngineFactory.Create(scene, settings, _job.SourceAmplitude,
                                            renderIntensityData, note, _job.ObjectSources)
             ' RenderCurrentFrame sees the engine only from here on, and returns Nothing before
-            ' this.
+            ' this. From here on the worker holds _dataLock, except while it waits at the gate.
+            Monitor.Enter(_dataLock, dataLockTaken)
             _sim = sim
             _collector = collector
             ' Once the engine has its data, release the scene.
@@ -334,8 +344,10 @@ Friend NotInheritable Class SimulationRunner
                     RaiseEvent ProgressChanged(result.StepsDone, totalSteps)
 
                     ' Cancel also opens the gate, so a paused run wakes up here and exits at
-                    ' the check below.
+                    ' the check below. While it waits, RenderCurrentFrame may use the data.
+                    Monitor.Exit(_dataLock)
                     _gate.Wait()
+                    Monitor.Enter(_dataLock)
 
                     stopwatch.Start()
                 End If
@@ -461,11 +473,16 @@ Friend NotInheritable Class SimulationRunner
                 ' Each Close has its own Try, so a failure on one file does not skip the other
                 ' file or the final frames.
                 If FieldSink IsNot Nothing Then FieldSink.Close()
-            Catch
+            Catch ex As Exception
+                ' An unfinished video file fails the run.
+                result.Status = SimulationStatus.Failed
+                result.Message = ex.Message
             End Try
             Try
                 If intensitySink IsNot Nothing Then intensitySink.Close()
-            Catch
+            Catch ex As Exception
+                result.Status = SimulationStatus.Failed
+                result.Message = ex.Message
             End Try
             If sim IsNot Nothing Then
                 Try
@@ -502,6 +519,7 @@ Friend NotInheritable Class SimulationRunner
                 _sim = Nothing
                 _collector = Nothing
             End If
+            If dataLockTaken Then Monitor.Exit(_dataLock)
             ' Covers a failure that happened before the scene was built.
             If _job.Image IsNot Nothing Then _job.Image.Dispose()
         End Try

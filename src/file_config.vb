@@ -122,7 +122,7 @@ Partial Public NotInheritable Class SimulationSettings
     Public Const DefaultMaxStepsPerSecond As Integer = 200
     Public Const MaxMaxStepsPerSecond As Integer = 2000
 
-    Public Property Steps As Integer
+    Public Property Steps As Integer = DefaultSteps
     Public Property VisualizeEvery As Integer = 2
     Public Property ExportField As Boolean = False
     Public Property ExportIntensity As Boolean = False
@@ -142,7 +142,7 @@ Partial Public NotInheritable Class SimulationSettings
     Public Property UseGpu As Boolean = False
     Public Property Use4thOrderLaplacian As Boolean = True
     Public Property WaveSpeedC As Double = 1.0R
-    Public Property TimeDecayFactor As Double
+    Public Property TimeDecayFactor As Double = 10.0R
     Public Property IntensityScale As Double = 1.0R
 
     ''' <summary>

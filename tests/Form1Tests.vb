@@ -93,4 +93,23 @@ Public Class Form1Tests
             Assert.NotNull(edges.GetValue(form))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub UnsavedSourceEditsSurviveLeavingTheSourceTab()
+        ProjectStore.Create(_root, "Sources")
+        Using form As New Form1()
+            form.Show()
+            Application.DoEvents()
+            form.lstAllProjects.Items(0).Selected = True
+            form.btnLoadProject.PerformClick()
+            form.tabMainFunctions.SelectedTab = form.tabSourceList
+            form.txtName.Text = "Edited"
+            form.numFrequency.Value = 42
+
+            form.tabMainFunctions.SelectedTab = form.tabConfiguration
+            form.tabMainFunctions.SelectedTab = form.tabSourceList
+            Assert.Equal("Edited", form.txtName.Text)
+            Assert.Equal(42D, form.numFrequency.Value)
+        End Using
+    End Sub
 End Class

@@ -122,4 +122,13 @@ Public Class ProjectStoreTests
         Assert.Equal(10, ReadInt(section, "big", 1, 0, 10))
         Assert.Equal(0.0, ReadDouble(section, "small", 1, 0, 10))
     End Sub
+
+    <Fact>
+    Public Sub ProjectWithoutASimulationSectionGetsTheDefaultStepsAndDecay()
+        Dim opened = ProjectStore.Open(ProjectStore.Create(_root, "bare").FolderPath)
+
+        Dim sim = SimulationSettings.FromConfig(opened.Config)
+        Assert.Equal(SimulationSettings.DefaultSteps, sim.Steps)
+        Assert.Equal(10.0, sim.TimeDecayFactor)
+    End Sub
 End Class

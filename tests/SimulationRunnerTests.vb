@@ -99,4 +99,33 @@ Public Class SimulationRunnerTests
         Assert.Equal(counts.Item1, counts.Item2)
         Assert.Equal((result.StepsDone + 2) \ 3, counts.Item1)
     End Sub
+
+    <Fact>
+    Public Sub PausedRunRendersAFrameOnlyOnceTheWorkerHasStopped()
+        Dim job = NewJob(1000000)
+        Dim runner As New SimulationRunner(job)
+        Dim midStep As New Threading.ManualResetEventSlim(False)
+        Dim letGo As New Threading.ManualResetEventSlim(False)
+        ' The first progress report comes from inside a step: the run is paused there and held.
+        AddHandler runner.ProgressChanged, Sub(done, total)
+                                               If midStep.IsSet Then Return
+                                               runner.PauseRun()
+                                               midStep.Set()
+                                               letGo.Wait(10000)
+                                           End Sub
+        Dim frame As Threading.Tasks.Task(Of Bitmap) = Nothing
+        Dim renderedMidStep As Boolean
+        Dim result = Run(runner, Sub()
+                                     midStep.Wait(10000)
+                                     frame = Threading.Tasks.Task.Run(Function() runner.RenderCurrentFrame(True, job.FieldLut, 30))
+                                     renderedMidStep = frame.Wait(300)
+                                     letGo.Set()
+                                     frame.Wait(10000)
+                                     runner.Cancel()
+                                 End Sub)
+
+        Assert.False(renderedMidStep)
+        Assert.Equal(New Size(40, 30), frame.Result.Size)
+        Assert.Equal(SimulationStatus.Cancelled, result.Status)
+    End Sub
 End Class
