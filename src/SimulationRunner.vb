@@ -191,7 +191,6 @@ Friend NotInheritable Class SimulationRunner
         Dim sim As IWaveEngine = Nothing
         Dim collector As ProbeCollector = Nothing
         Dim totalSteps As Integer = 0
-        Dim dataLockTaken As Boolean = False
 
         Try
             ' ------------------------------------------------------------------------------
@@ -241,7 +240,7 @@ Friend NotInheritable Class SimulationRunner
                                            renderIntensityData, note, _job.ObjectSources)
             ' RenderCurrentFrame sees the engine only from here on, and returns Nothing before
             ' this. From here on the worker holds _dataLock, except while it waits at the gate.
-            Monitor.Enter(_dataLock, dataLockTaken)
+            Monitor.Enter(_dataLock)
             _sim = sim
             _collector = collector
             ' Once the engine has its data, release the scene.
@@ -518,8 +517,8 @@ Friend NotInheritable Class SimulationRunner
                 Try : sim.Dispose() : Catch : End Try
                 _sim = Nothing
                 _collector = Nothing
+                Monitor.Exit(_dataLock)
             End If
-            If dataLockTaken Then Monitor.Exit(_dataLock)
             ' Covers a failure that happened before the scene was built.
             If _job.Image IsNot Nothing Then _job.Image.Dispose()
         End Try
