@@ -10,9 +10,9 @@ Public Class AboutForm
 
         ' Show the app's icon next to the title.
         Try
-            Using _icon As Icon = Icon.ExtractAssociatedIcon(Application.ExecutablePath)
+            Using appIcon As Icon = Icon.ExtractAssociatedIcon(Application.ExecutablePath)
                 ' The bitmap outlives the icon, which the Using block disposes.
-                If _icon IsNot Nothing Then Me.picIcon.Image = _icon.ToBitmap()
+                If appIcon IsNot Nothing Then Me.picIcon.Image = appIcon.ToBitmap()
             End Using
         Catch
             ' Cosmetic - if the icon can't be extracted, we just leave it blank.
