@@ -7,7 +7,7 @@ Imports System.Threading
 '   Runs one wave simulation on a background thread and reports what
 '   happens through events that the main form listens to.
 '
-'   Nothing in the WaveSolver classes knows about this class — they
+'   Nothing in the IWaveEngine classes knows about this class — they
 '   just "advance one step". This class is the one that knows that the
 '   advancing is happening *inside a loop that goes step by step*, and
 '   that, at each step, we can either visualise a frame or not. Why?
@@ -269,7 +269,7 @@ Friend NotInheritable Class SimulationRunner
             End If
 
             ' ------------------------------------------------------------------------------
-            ' 3. c. The glow overlay that shows where the sources are
+            ' 3. c. The glow overlay that shows the edges of the scene image
             ' ------------------------------------------------------------------------------
             Dim frame As Integer() = Nothing
             If recordField OrElse recordIntensity Then
