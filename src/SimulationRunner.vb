@@ -186,7 +186,7 @@ Friend NotInheritable Class SimulationRunner
         Dim result As New SimulationResult
         ' Started before set-up, so Elapsed and the speed cap both include set-up time.
         Dim stopwatch As Stopwatch = Stopwatch.StartNew()
-        Dim FieldSink As IFrameSink = Nothing
+        Dim fieldSink As IFrameSink = Nothing
         Dim intensitySink As IFrameSink = Nothing
         Dim sim As IWaveEngine = Nothing
         Dim collector As ProbeCollector = Nothing
@@ -256,10 +256,10 @@ Friend NotInheritable Class SimulationRunner
             If recordField Then
                 ' OpenSink may switch to .avi, so the result takes the sink's FilePath, not
                 ' the job's path.
-                FieldSink = OpenSink(_job.FieldVideoPath, width, height,
+                fieldSink = OpenSink(_job.FieldVideoPath, width, height,
                                        settings.VideoFps, settings.VideoQuality, result)
-                result.Files.Add(FieldSink.FilePath)
-                result.FieldFile = FieldSink.FilePath
+                result.Files.Add(fieldSink.FilePath)
+                result.FieldFile = fieldSink.FilePath
             End If
             If recordIntensity Then
                 intensitySink = OpenSink(_job.IntensityVideoPath, width, height,
@@ -274,7 +274,7 @@ Friend NotInheritable Class SimulationRunner
             Dim frame As Integer() = Nothing
             If recordField OrElse recordIntensity Then
                 ' One buffer serves both videos. The intensity frame overwrites it only after
-                ' FieldSink.AddPixels has been called with the field frame.
+                ' fieldSink.AddPixels has been called with the field frame.
                 frame = New Integer(width * height - 1) {}
             End If
             Dim fieldOverlay As Byte() = Nothing
@@ -389,7 +389,7 @@ Friend NotInheritable Class SimulationRunner
                         If collector IsNot Nothing Then
                             ProbeOverlay.Burn(frame, width, height, _job.Probes, collector.Traces, ProbePlaceOn.Field, totalSteps)
                         End If
-                        FieldSink.AddPixels(frame)
+                        fieldSink.AddPixels(frame)
                     End If
                     If recordIntensity Then
                         FrameRenderer.RenderIntensity(sim, _job.IntensityLut, intensityBrightness, frame, width, height)
@@ -471,7 +471,7 @@ Friend NotInheritable Class SimulationRunner
             Try
                 ' Each Close has its own Try, so a failure on one file does not skip the other
                 ' file or the final frames.
-                If FieldSink IsNot Nothing Then FieldSink.Close()
+                If fieldSink IsNot Nothing Then fieldSink.Close()
             Catch ex As Exception
                 ' An unfinished video file fails the run.
                 result.Status = SimulationStatus.Failed
