@@ -324,7 +324,7 @@ Friend NotInheritable Class SimulationRunner
             Dim probeAt As Long = 0
             Dim lastPreview As Long = 0
             ' The playback speed cap only applies while a preview is shown.
-            Dim drawPreviewFrames As Boolean = settings.ClipSteps AndAlso
+            Dim applySpeedCap As Boolean = settings.ClipSteps AndAlso
                                                    (settings.PreviewField OrElse settings.PreviewIntensity)
             ' The wall-clock time one step may take under the speed cap.
             Dim stepTimeMs As Double = 1000.0 / Math.Max(1, settings.MaxStepsPerSecond)
@@ -438,7 +438,7 @@ Friend NotInheritable Class SimulationRunner
                 End If
 
                 ' Holds the simulation to the speed cap.
-                If drawPreviewFrames Then
+                If applySpeedCap Then
                     ' Example: with 5 ms per step, step index 9 is due at 50 ms. At 42 ms
                     ' elapsed, the worker sleeps 8 ms. Paused time is excluded because the
                     ' stopwatch was stopped.
