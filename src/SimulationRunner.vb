@@ -7,7 +7,7 @@ Imports System.Threading
 '   Runs one wave simulation on a background thread and reports what
 '   happens through events that the main form listens to.
 '
-'   Nothing in the WaveSolver classes knows about this class — they
+'   Nothing in the IWaveEngine classes knows about this class — they
 '   just "advance one step". This class is the one that knows that the
 '   advancing is happening *inside a loop that goes step by step*, and
 '   that, at each step, we can either visualise a frame or not. Why?
@@ -186,7 +186,7 @@ Friend NotInheritable Class SimulationRunner
         Dim result As New SimulationResult
         ' Started before set-up, so Elapsed and the speed cap both include set-up time.
         Dim stopwatch As Stopwatch = Stopwatch.StartNew()
-        Dim FieldSink As IFrameSink = Nothing
+        Dim fieldSink As IFrameSink = Nothing
         Dim intensitySink As IFrameSink = Nothing
         Dim sim As IWaveEngine = Nothing
         Dim collector As ProbeCollector = Nothing
@@ -256,10 +256,10 @@ Friend NotInheritable Class SimulationRunner
             If recordField Then
                 ' OpenSink may switch to .avi, so the result takes the sink's FilePath, not
                 ' the job's path.
-                FieldSink = OpenSink(_job.FieldVideoPath, width, height,
+                fieldSink = OpenSink(_job.FieldVideoPath, width, height,
                                        settings.VideoFps, settings.VideoQuality, result)
-                result.Files.Add(FieldSink.FilePath)
-                result.FieldFile = FieldSink.FilePath
+                result.Files.Add(fieldSink.FilePath)
+                result.FieldFile = fieldSink.FilePath
             End If
             If recordIntensity Then
                 intensitySink = OpenSink(_job.IntensityVideoPath, width, height,
@@ -269,12 +269,12 @@ Friend NotInheritable Class SimulationRunner
             End If
 
             ' ------------------------------------------------------------------------------
-            ' 3. c. The glow overlay that shows where the sources are
+            ' 3. c. The glow overlay that shows the edges of the scene image
             ' ------------------------------------------------------------------------------
             Dim frame As Integer() = Nothing
             If recordField OrElse recordIntensity Then
                 ' One buffer serves both videos. The intensity frame overwrites it only after
-                ' FieldSink.AddPixels has been called with the field frame.
+                ' fieldSink.AddPixels has been called with the field frame.
                 frame = New Integer(width * height - 1) {}
             End If
             Dim fieldOverlay As Byte() = Nothing
@@ -324,7 +324,7 @@ Friend NotInheritable Class SimulationRunner
             Dim probeAt As Long = 0
             Dim lastPreview As Long = 0
             ' The playback speed cap only applies while a preview is shown.
-            Dim drawPreviewFrames As Boolean = settings.ClipSteps AndAlso
+            Dim applySpeedCap As Boolean = settings.ClipSteps AndAlso
                                                    (settings.PreviewField OrElse settings.PreviewIntensity)
             ' The wall-clock time one step may take under the speed cap.
             Dim stepTimeMs As Double = 1000.0 / Math.Max(1, settings.MaxStepsPerSecond)
@@ -389,7 +389,7 @@ Friend NotInheritable Class SimulationRunner
                         If collector IsNot Nothing Then
                             ProbeOverlay.Burn(frame, width, height, _job.Probes, collector.Traces, ProbePlaceOn.Field, totalSteps)
                         End If
-                        FieldSink.AddPixels(frame)
+                        fieldSink.AddPixels(frame)
                     End If
                     If recordIntensity Then
                         FrameRenderer.RenderIntensity(sim, _job.IntensityLut, intensityBrightness, frame, width, height)
@@ -438,7 +438,7 @@ Friend NotInheritable Class SimulationRunner
                 End If
 
                 ' Holds the simulation to the speed cap.
-                If drawPreviewFrames Then
+                If applySpeedCap Then
                     ' Example: with 5 ms per step, step index 9 is due at 50 ms. At 42 ms
                     ' elapsed, the worker sleeps 8 ms. Paused time is excluded because the
                     ' stopwatch was stopped.
@@ -471,7 +471,7 @@ Friend NotInheritable Class SimulationRunner
             Try
                 ' Each Close has its own Try, so a failure on one file does not skip the other
                 ' file or the final frames.
-                If FieldSink IsNot Nothing Then FieldSink.Close()
+                If fieldSink IsNot Nothing Then fieldSink.Close()
             Catch ex As Exception
                 ' An unfinished video file fails the run.
                 result.Status = SimulationStatus.Failed
