@@ -95,8 +95,8 @@ Public Class ColorScheme
 
     ''' <summary>Attach the source stops so the scheme can be edited in the editor.</summary>
     Friend Sub AttachStops(stops As IList(Of Color))
-        If stops Is Nothing OrElse stops.Count <> 9 Then Throw New ArgumentException("Exactly 9 stops are required.")
-        Dim copy(8) As Color
+        If stops Is Nothing OrElse stops.Count <> StopCount Then Throw New ArgumentException("Exactly 9 stops are required.")
+        Dim copy(StopCount - 1) As Color
         ' Copied so later edits to the caller's list do not change the scheme.
         stops.CopyTo(copy, 0)
         Me._stops = copy
@@ -108,7 +108,7 @@ Public Class ColorScheme
     ''' </summary>
     Public Sub SetStop(stopIndex As Integer, value As Color)
         If Me._stops Is Nothing Then Throw New InvalidOperationException("This scheme has no editable stops. Use ToStopScheme first.")
-        If stopIndex < 0 OrElse stopIndex >= 9 Then Throw New ArgumentOutOfRangeException("stopIndex")
+        If stopIndex < 0 OrElse stopIndex >= StopCount Then Throw New ArgumentOutOfRangeException("stopIndex")
         ' Alpha is fixed at 255
         Me._stops(stopIndex) = Color.FromArgb(value.R, value.G, value.B)
         ' All 255 entries are rebuilt from the stops, replacing any entries that came from
@@ -119,7 +119,7 @@ Public Class ColorScheme
     Public Function ToStopScheme(newName As String) As ColorScheme
         ' Sample 9 evenly-spaced colors from the current 255-entry scheme,
         ' then interpolate those 9 stops back into 255 entries.
-        Dim stops(8) As Color
+        Dim stops(StopCount - 1) As Color
         ' Stop 0 takes entry 0 and stop 8 takes entry 254, so both ends survive the conversion.
         For i As Integer = 0 To ColorScheme.StopCount - 1
             ' index spacing is 254/8 = 31.75
@@ -147,7 +147,7 @@ Public Class ColorScheme
     ''' along the stops.
     ''' </summary>
     Public Shared Function InterpolateStops(stops As IList(Of Color)) As Color()
-        If stops Is Nothing OrElse stops.Count <> 9 Then Throw New ArgumentException("Exactly 9 stops are required.")
+        If stops Is Nothing OrElse stops.Count <> StopCount Then Throw New ArgumentException("Exactly 9 stops are required.")
         Dim entries(EntryCount - 1) As Color
         For i As Integer = 0 To EntryCount - 1
             ' Example: entry 127 lands at 4.0, exactly stop 4.

@@ -95,7 +95,7 @@ Public NotInheritable Class ColorSchemeStore
         If root.ContainsKey("stops") Then stops = ParseColorList(root("stops"))
         ' A stops list is kept only with exactly nine entries; any other count is dropped
         ' silently, so such a file then needs a usable colors list or it fails to load.
-        If stops IsNot Nothing AndAlso stops.Count <> 9 Then stops = Nothing
+        If stops IsNot Nothing AndAlso stops.Count <> ColorScheme.StopCount Then stops = Nothing
 
         Dim scheme As ColorScheme
         ' A colors list with fewer than two entries counts as absent, and the scheme is
@@ -170,7 +170,7 @@ Public NotInheritable Class ColorSchemeStore
         builder.AppendLine("  ""bits_per_channel"": 8,")
         ' The loader never reads bits_per_channel or entry_count; they are written for readers of
         ' the file only.
-        builder.AppendLine("  ""entry_count"": " & (255).ToString(
+        builder.AppendLine("  ""entry_count"": " & ColorScheme.EntryCount.ToString(
                            CultureInfo.InvariantCulture) & ",")
         If scheme.HasStops Then
             Dim stopItems As New List(Of String)()
