@@ -46,7 +46,7 @@ Public NotInheritable Class Project
     Public ReadOnly Property ConfigFilePath As String
         Get
             ' These are fixed names under the project folder; nothing here creates them.
-            Return System.IO.Path.Combine(_folderPath, "configuration.json")
+            Return System.IO.Path.Combine(_folderPath, ProjectStore.ConfigFileName)
         End Get
     End Property
 
