@@ -94,7 +94,7 @@ Partial Public NotInheritable Class SourceSettings
         Else
             Dim cols As Integer = ArraySizeX
             Dim rows As Integer = ArraySizeY
-            Dim allowExtended As Boolean = (CompositeMode = SourceCompositeMode.InheritAndRandomize)
+            Dim allowRandomize As Boolean = (CompositeMode = SourceCompositeMode.InheritAndRandomize)
             For row As Integer = 0 To rows - 1
                 For col As Integer = 0 To cols - 1
                     ' Centres the grid on PosX/PosY. For 3 columns at spacing 10 the offsets are
@@ -102,26 +102,26 @@ Partial Public NotInheritable Class SourceSettings
                     ' rounds to even, giving -2 and 2.
                     Dim finalX As Integer = PosX + CInt((col - (cols - 1) / 2.0R) * SpacingX)
                     Dim finalY As Integer = PosY + CInt((row - (rows - 1) / 2.0R) * SpacingY)
-                    If allowExtended AndAlso RandomizePosition AndAlso RandomizePositionAmount > 0 Then
+                    If allowRandomize AndAlso RandomizePosition AndAlso RandomizePositionAmount > 0 Then
                         finalX += RandomInt(rng, RandomizePositionAmount)
                         finalY += RandomInt(rng, RandomizePositionAmount)
                     End If
 
                     Dim element As SourceElement = MakeBaseElement(finalX, finalY)
-                    If allowExtended AndAlso RandomizeFrequency AndAlso RandomizeFrequencyAmount > 0 Then
+                    If allowRandomize AndAlso RandomizeFrequency AndAlso RandomizeFrequencyAmount > 0 Then
                         ' Randomized frequency is kept in the same 1 to 255 range, at two
                         ' decimals, as Normalize applies to Frequency.
                         element.Level = Math.Max(1.0R, Math.Min(255.0R, Math.Round(Frequency + RandomInt(rng, RandomizeFrequencyAmount), 2)))
                     End If
 
-                    If allowExtended AndAlso RandomizePhase AndAlso RandomizePhaseAmount > 0 Then
+                    If allowRandomize AndAlso RandomizePhase AndAlso RandomizePhaseAmount > 0 Then
                         ' Clamped in degrees before conversion, so the radian phase stays within
                         ' -pi to pi.
                         Dim randPhaseDeg As Integer = Clamp(PhaseDeg + RandomInt(rng, RandomizePhaseAmount), -180, 180)
                         element.PhaseRad = randPhaseDeg * Math.PI / 180R
                     End If
 
-                    If allowExtended AndAlso RandomizeOffWidth AndAlso RandomizeOffWidthAmount > 0 Then
+                    If allowRandomize AndAlso RandomizeOffWidth AndAlso RandomizeOffWidthAmount > 0 Then
                         ' An off width is never below one cycle, even when the random offset
                         ' exceeds OffStateCycles. OffWidthBase keeps the unrandomized value.
                         element.OffWidthCycles = Math.Max(1, OffStateCycles + RandomInt(rng, RandomizeOffWidthAmount))
