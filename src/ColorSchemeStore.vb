@@ -4,7 +4,7 @@ Imports System.Text
 Imports System.Web.Script.Serialization
 
 ''' <summary>
-''' Persistence layer for the Color Builder: one JSON file per colour scheme in
+''' Persistence layer for the color scheme editor: one JSON file per colour scheme in
 ''' the <c>ColorSchemeList</c> folder.
 '''
 ''' <para>The format is deliberately plain and human-readable so that scheme
@@ -13,7 +13,7 @@ Imports System.Web.Script.Serialization
 ''' <code lang="json">
 ''' {
 '''   "name": "My Scheme",
-'''   "origin": "Created with the Color Builder",
+'''   "origin": "Created with the color scheme editor",
 '''   "bits_per_channel": 8,
 '''   "entry_count": 255,
 '''   "colors": [
@@ -27,7 +27,7 @@ Imports System.Web.Script.Serialization
 ''' readable. The loader reads <c>name</c>, <c>origin</c>, an optional
 ''' <c>category</c>, an optional <c>scheme_type</c> (<c>field</c> or
 ''' <c>intensity</c>), the <c>colors</c> list and an optional <c>stops</c>
-''' list (the nine spline-interpolation stops).</para>
+''' list (the nine interpolation stops).</para>
 ''' </summary>
 Public NotInheritable Class ColorSchemeStore
 
