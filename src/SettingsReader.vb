@@ -9,8 +9,7 @@ Friend Module SettingsReader
     ''' number; the result is clamped to [min, max].
     ''' </summary>
     Friend Function ReadInt(d As Dictionary(Of String, Object), key As String, fallback As Integer, min As Integer, max As Integer) As Integer
-        Dim value = ReadDouble(d, key, fallback, min, max)
-        Return CInt(Math.Round(value))
+        Return CInt(Math.Round(ReadDouble(d, key, fallback, min, max)))
     End Function
 
     ''' <summary>
