@@ -231,10 +231,10 @@ Partial Public Class Form1
         Dim textColor As Color = If(isOn, e.ForeColor, Color.Gray)
 
         Dim glyphSize As Size = CheckBoxRenderer.GetGlyphSize(e.Graphics,
-                CType(If(isOn, CheckBoxState.CheckedNormal, CheckBoxState.UncheckedNormal), CheckBoxState))
+                If(isOn, CheckBoxState.CheckedNormal, CheckBoxState.UncheckedNormal))
         Dim glyphLocation As New Point(e.Bounds.Left + 3, e.Bounds.Top + (e.Bounds.Height - glyphSize.Height) \ 2)
         CheckBoxRenderer.DrawCheckBox(e.Graphics, glyphLocation,
-                CType(If(isOn, CheckBoxState.CheckedNormal, CheckBoxState.UncheckedNormal), CheckBoxState))
+                If(isOn, CheckBoxState.CheckedNormal, CheckBoxState.UncheckedNormal))
 
         ' The same SourceCheckWidth is the hit area in MouseDown and MouseOnSourceCheckbox, so
         ' drawing and clicking line up.
@@ -495,7 +495,7 @@ Partial Public Class Form1
 
             ' NumericUpDown rejects values outside Minimum and Maximum, hence the clamping. The
             ' rounding matches the 2 decimal places shown.
-            numFrequency.Value = CDec(Math.Round(ClampToRange(numFrequency, s.Frequency), 2))
+            numFrequency.Value = Math.Round(ClampToRange(numFrequency, s.Frequency), 2)
             numAmplitude.Value = ClampToRange(numAmplitude, s.Amplitude)
             numPhase.Value = ClampToRange(numPhase, s.PhaseDeg)
 
