@@ -18,7 +18,7 @@ Partial Public Class Form1
     Private Shared Function NewProbeList() As List(Of ProbeSettings)
         Dim list As New List(Of ProbeSettings)
 
-        For n = 0 To 1
+        For n = 0 To ProbeCount - 1
             list.Add(New ProbeSettings())
         Next
 
@@ -31,13 +31,13 @@ Partial Public Class Form1
     ''' two.
     ''' </summary>
     Private Sub NormalizeProbeCount()
-        While _probes.Count < 2
+        While _probes.Count < ProbeCount
             _probes.Add(New ProbeSettings())
         End While
 
         ' Extra probes are removed from the end, so the first two keep their settings and their
         ' positions.
-        While _probes.Count > 2
+        While _probes.Count > ProbeCount
             _probes.RemoveAt(_probes.Count - 1)
         End While
     End Sub

@@ -55,7 +55,7 @@ Partial Public Class Form1
             ui.NumRunningWindow.DecimalPlaces = 0
             ' The running window is at least 10 steps.
             ui.NumRunningWindow.Minimum = 10
-            ui.NumRunningWindow.Maximum = 1000000
+            ui.NumRunningWindow.Maximum = ProbeSettings.MaxRunningWindow
 
         Next
 
