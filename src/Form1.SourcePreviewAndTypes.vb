@@ -95,9 +95,9 @@ Partial Public Class Form1
         If width <= 0 OrElse height <= 0 Then Exit Sub
         ' This is the midpoint of the extremes, not the average of the positions. It is drawn at
         ' the centre of the view.
-        Dim meanPosX As Single = (minPosX + maxPosX) / 2.0F
-        Dim meanPosY As Single = (minPosY + maxPosY) / 2.0F
-        Dim scaleProbe As Single
+        Dim midPosX As Single = (minPosX + maxPosX) / 2.0F
+        Dim midPosY As Single = (minPosY + maxPosY) / 2.0F
+        Dim pixelsPerUnit As Single
 
         ' If the checkbox is absent, the preview falls back to auto-rescale.
         Dim autoRescale As Boolean = chkAutoRescaleSourceOn Is Nothing OrElse chkAutoRescaleSourceOn.Checked
@@ -111,23 +111,23 @@ Partial Public Class Form1
             ' avoids dividing by zero.
             If maxDist <= 0 Then maxDist = 1
             Dim displayRadius As Single = Math.Min(width, height) * 0.7F ' plot radius in pixels
-            scaleProbe = displayRadius / (maxDist * 2)
+            pixelsPerUnit = displayRadius / (maxDist * 2)
         Else
-            scaleProbe = 1.0F
+            pixelsPerUnit = 1.0F
         End If
 
-        Using markersColor = New SolidBrush(Color.White)
+        Using markerBrush = New SolidBrush(Color.White)
             For Each s In listElements
-                Dim pictureX = width / 2 + (s.PosX - meanPosX) * scaleProbe
-                Dim pictureY = height / 2 + (s.PosY - meanPosY) * scaleProbe
+                Dim pictureX = width / 2 + (s.PosX - midPosX) * pixelsPerUnit
+                Dim pictureY = height / 2 + (s.PosY - midPosY) * pixelsPerUnit
 
                 If autoRescale Then
                     ' A 6 px dot centred on the element.
-                    e.Graphics.FillEllipse(markersColor, pictureX - 3, pictureY - 3, 6, 6)
+                    e.Graphics.FillEllipse(markerBrush, pictureX - 3, pictureY - 3, 6, 6)
                 Else
                     ' At one pixel per unit, elements far from the midpoint fall outside the view
                     ' and are clipped.
-                    e.Graphics.FillRectangle(markersColor, pictureX, pictureY, 1, 1)
+                    e.Graphics.FillRectangle(markerBrush, pictureX, pictureY, 1, 1)
                 End If
             Next
         End Using
