@@ -4,8 +4,6 @@ Imports System.Drawing
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    ' =========================== COLOR SCHEME SECTION =========================
-
 #Region "Color scheme"
     Private _current As ColorScheme
     Private _dirty As Boolean
@@ -90,7 +88,6 @@ Partial Public Class Form1
         _currentSourceIndex = -1
     End Sub
 
-    'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer
 
     Friend WithEvents pnlPreview As Panel
