@@ -43,7 +43,7 @@ Friend NotInheritable Class GpuWaveSimulator
     Private ReadOnly _objSourceCount As Integer
     Private ReadOnly _objSourceKernel(1) As IntPtr
     Private _objIndexBuffer As IntPtr
-    Private _objLevelBuffer As IntPtr
+    Private _objFrequencyBuffer As IntPtr
     Private _objAmplitudeBuffer As IntPtr
     Private _objPhaseBuffer As IntPtr
     Private _objModeBuffer As IntPtr
@@ -278,22 +278,22 @@ Friend NotInheritable Class GpuWaveSimulator
 
         If _sourceCount > 0 Then
             ' Sources as padded indices.
-            Dim sxi(_sourceCount - 1) As Integer
-            Dim sxlvl(_sourceCount - 1) As Integer
+            Dim sourceIndex(_sourceCount - 1) As Integer
+            Dim sourceLevel(_sourceCount - 1) As Integer
             For i As Integer = 0 To _sourceCount - 1
                 ' A padded index is (y + 1) * stride + x + 1. Example: stride 102, x = 3, y =
                 ' 2 gives 310.
-                sxi(i) = (scene.SourceY(i) + 1) * _stride + scene.SourceX(i) + 1
-                sxlvl(i) = scene.SourceLevel(i)
+                sourceIndex(i) = (scene.SourceY(i) + 1) * _stride + scene.SourceX(i) + 1
+                sourceLevel(i) = scene.SourceLevel(i)
             Next
-            _indexBuffer = CreateIntBuffer(sxi)
-            _levelBuffer = CreateIntBuffer(sxlvl)
+            _indexBuffer = CreateIntBuffer(sourceIndex)
+            _levelBuffer = CreateIntBuffer(sourceLevel)
         End If
 
         ' Moving/deformable objects: one element per source with its parameters.
         If _objSourceCount > 0 Then
             Dim oIdx(_objSourceCount - 1) As Integer
-            Dim oLvl(_objSourceCount - 1) As Single
+            Dim oFreq(_objSourceCount - 1) As Single
             Dim oAmp(_objSourceCount - 1) As Single
             Dim oPh(_objSourceCount - 1) As Single
             Dim oMode(_objSourceCount - 1) As Integer
@@ -312,7 +312,7 @@ Friend NotInheritable Class GpuWaveSimulator
                 oIdx(i) = (src.PosY + 1) * _stride + src.PosX + 1
                 ' This holds the frequency itself, by the same formula as the table, not a
                 ' level. The kernel reads it as elemFreq.
-                oLvl(i) = CSng(src.Level / 255.0 * 0.5 * sourceFrequencyScale)
+                oFreq(i) = CSng(src.Level / 255.0 * 0.5 * sourceFrequencyScale)
                 oAmp(i) = CSng(src.Amplitude)
                 oPh(i) = CSng(src.PhaseRad)
                 oMode(i) = If(src.Mode = SourceMode.Pulsed, 1, 0)
@@ -330,7 +330,7 @@ Friend NotInheritable Class GpuWaveSimulator
                 oRng(i) = seed
             Next
             _objIndexBuffer = CreateIntBuffer(oIdx)
-            _objLevelBuffer = CreateFloatBuffer(oLvl)
+            _objFrequencyBuffer = CreateFloatBuffer(oFreq)
             _objAmplitudeBuffer = CreateFloatBuffer(oAmp)
             _objPhaseBuffer = CreateFloatBuffer(oPh)
             _objModeBuffer = CreateIntBuffer(oMode)
@@ -376,7 +376,7 @@ Friend NotInheritable Class GpuWaveSimulator
                 _objSourceKernel(i) = CreateKernel("apply_object_sources")
                 SetMem(_objSourceKernel(i), 0UI, _field(i))
                 SetMem(_objSourceKernel(i), 1UI, _objIndexBuffer)
-                SetMem(_objSourceKernel(i), 2UI, _objLevelBuffer)
+                SetMem(_objSourceKernel(i), 2UI, _objFrequencyBuffer)
                 SetMem(_objSourceKernel(i), 3UI, _objAmplitudeBuffer)
                 SetMem(_objSourceKernel(i), 4UI, _objPhaseBuffer)
                 SetMem(_objSourceKernel(i), 5UI, _objModeBuffer)
@@ -1088,7 +1088,7 @@ Friend NotInheritable Class GpuWaveSimulator
         ReleaseMem(_levelBuffer)
         ReleaseMem(_frequencyBuffer)
         ReleaseMem(_objIndexBuffer)
-        ReleaseMem(_objLevelBuffer)
+        ReleaseMem(_objFrequencyBuffer)
         ReleaseMem(_objAmplitudeBuffer)
         ReleaseMem(_objPhaseBuffer)
         ReleaseMem(_objModeBuffer)
