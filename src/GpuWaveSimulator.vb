@@ -184,7 +184,7 @@ Friend NotInheritable Class GpuWaveSimulator
         _program = OpenClApi.clCreateProgramWithSource(_context, 1UI, sources, Nothing, err)
         OpenClApi.Check(err, "clCreateProgramWithSource")
         err = OpenClApi.clBuildProgram(_program, 1UI, devices, "", IntPtr.Zero, IntPtr.Zero)
-        If err <> 0 Then
+        If err <> OpenClApi.CL_SUCCESS Then
             ' The build log contains the error messages of the OpenCL compiler.
             Dim log As String = OpenClApi.BuildLog(_program, device.DeviceId)
             Throw New InvalidOperationException("the program for the GPU could not be built (" & OpenClApi.ErrorName(err) &
@@ -513,8 +513,8 @@ Friend NotInheritable Class GpuWaveSimulator
         ' leaves the cell untouched.
         lap.AppendLine("    if (detachStep[k] >= 0) {")
         lap.AppendLine("        float stepsSinceDetach = t - (float)detachStep[k];")
-        lap.AppendLine("        if (stepsSinceDetach >= " & 30.ToString() & ".0f) return;")
-        lap.AppendLine("        if (stepsSinceDetach > 0.0f) detachFade = 1.0f - stepsSinceDetach / " & 30.ToString() & ".0f;")
+        lap.AppendLine("        if (stepsSinceDetach >= " & SourceElement.DetachRampSteps.ToString() & ".0f) return;")
+        lap.AppendLine("        if (stepsSinceDetach > 0.0f) detachFade = 1.0f - stepsSinceDetach / " & SourceElement.DetachRampSteps.ToString() & ".0f;")
         lap.AppendLine("    }")
         lap.AppendLine("    float f = elemFreq[k];")
         lap.AppendLine("    float envelope = 1.0f;")
@@ -819,7 +819,7 @@ Friend NotInheritable Class GpuWaveSimulator
             _probeProgram = OpenClApi.clCreateProgramWithSource(_context, 1UI, sources, Nothing, err)
             OpenClApi.Check(err, "clCreateProgramWithSource (probes)")
             err = OpenClApi.clBuildProgram(_probeProgram, 1UI, devices, "", IntPtr.Zero, IntPtr.Zero)
-            If err <> 0 Then
+            If err <> OpenClApi.CL_SUCCESS Then
                 Dim log As String = OpenClApi.BuildLog(_probeProgram, _deviceId)
                 Throw New InvalidOperationException("the probe program for the GPU could not be built (" & OpenClApi.ErrorName(err) &
                                                     ")" & If(log.Length > 0, ": " & log, ""))
@@ -864,7 +864,7 @@ Friend NotInheritable Class GpuWaveSimulator
         _infoBuffer = CreateIntBuffer(info)
         ' This holds ProbeRows (2048) rows of count floats. Example: 3 probes take 24576
         ' bytes.
-        Dim size As New IntPtr(2048L * count * 4L)
+        Dim size As New IntPtr(ProbeRows * 4L * count)
         _historyBuffer = OpenClApi.clCreateBuffer(_context, 1UL, size, IntPtr.Zero, err)
         OpenClApi.Check(err, "clCreateBuffer (probes)")
 
