@@ -38,8 +38,8 @@ Friend NotInheritable Class WaveEngineFactory
                 gpuReason = ex.Message
             End Try
             If gpu IsNot Nothing Then
-                ' TryCreate can return a simulator and still set a reason; the GPU engine is
-                ' kept and the reason is only reported.
+                ' TryCreate leaves the reason empty when it returns a simulator; a reason set
+                ' anyway would only be reported and the GPU engine kept.
                 If gpuReason.Length > 0 Then
                     note = "the first choice failed - " & gpuReason
                 End If
