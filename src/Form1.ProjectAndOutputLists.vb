@@ -789,7 +789,7 @@ Partial Public Class Form1
 
 
     Private Sub btnLoadExternal_Click(sender As Object, e As EventArgs) Handles btnLoadExternal.Click
-        btnLOadSceneImage_Click(sender, e)
+        btnLoadSceneImage_Click(sender, e)
         ' The file lists only show the folders of the project selected on tab 5, so they are
         ' refreshed only when that project is the open one.
         If _project IsNot Nothing AndAlso

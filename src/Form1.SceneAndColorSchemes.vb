@@ -8,7 +8,7 @@ Partial Public Class Form1
 #Region "SECTION - Subroutines and functions for dealing with Scene control elements (buttons and text boxes)"
 
 
-    Private Sub btnLOadSceneImage_Click(sender As Object, e As EventArgs) Handles btnLoadSceneImage.Click
+    Private Sub btnLoadSceneImage_Click(sender As Object, e As EventArgs) Handles btnLoadSceneImage.Click
         'choose the folder where the scene image is stored
         Dim startFolder As String = If(_project Is Nothing, "", _project.FolderPath)
         'We will need to verify file location if we have an open project
@@ -149,7 +149,7 @@ Partial Public Class Form1
         End Try
         ShowDampingValidity()
     End Sub
-    Private Sub chkUseSources_CheckedChanged(sender As Object, e As EventArgs) Handles chkUseImageSources.CheckedChanged
+    Private Sub chkUseImageSources_CheckedChanged(sender As Object, e As EventArgs) Handles chkUseImageSources.CheckedChanged
         'Check or Uncheck the use image sources as sources of waves - the check box must have triggered this.
         If _loadingScene Then Return
         _scene.UseSources = chkUseImageSources.Checked
@@ -189,7 +189,7 @@ Partial Public Class Form1
 
 
 #Region "SECTION - Subroutines and functions for dealing with Source List control elements (buttons)"
-    Private Sub btnEditSourceList_Click(sender As Object, e As EventArgs) Handles btnEditObjectSourceList.Click
+    Private Sub btnEditObjectSourceList_Click(sender As Object, e As EventArgs) Handles btnEditObjectSourceList.Click
         'Bring up the Source List Tabe (rather than the Object List page)
         tabMainFunctions.SelectedTab = tabSourceList
     End Sub

@@ -288,7 +288,7 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Private Sub numScaleFieldValues_ValueChanged(sender As Object, e As EventArgs) Handles numFieldScaling.ValueChanged
+    Private Sub numFieldScaling_ValueChanged(sender As Object, e As EventArgs) Handles numFieldScaling.ValueChanged
         If _loadingSim Then Exit Sub
         _simulation.FieldBrightness = CDbl(numFieldScaling.Value)
         ' The mirror is set with the flag raised, so the linked box does not write the value again
@@ -297,7 +297,7 @@ Partial Public Class Form1
         MarkProjectChanged()
     End Sub
 
-    Private Sub numScaleFieldValues2_ValueChanged(sender As Object, e As EventArgs) Handles numFieldScaling2.ValueChanged
+    Private Sub numFieldScaling2_ValueChanged(sender As Object, e As EventArgs) Handles numFieldScaling2.ValueChanged
         If _loadingSim Then Exit Sub
         _simulation.FieldBrightness = CDbl(numFieldScaling2.Value)
         SetLinkedScalingValue(numFieldScaling, numFieldScaling2.Value)
@@ -334,14 +334,14 @@ Partial Public Class Form1
         MarkProjectChanged()
     End Sub
 
-    Private Sub numScaleIntensity_ValueChanged(sender As Object, e As EventArgs) Handles numIntensityScaling.ValueChanged
+    Private Sub numIntensityScaling_ValueChanged(sender As Object, e As EventArgs) Handles numIntensityScaling.ValueChanged
         If _loadingSim Then Exit Sub
         _simulation.IntensityBrightness = CDbl(numIntensityScaling.Value)
         SetLinkedScalingValue(numIntensityScaling2, numIntensityScaling.Value)
         MarkProjectChanged()
     End Sub
 
-    Private Sub numScaleIntensity2_ValueChanged(sender As Object, e As EventArgs) Handles numIntensityScaling2.ValueChanged
+    Private Sub numIntensityScaling2_ValueChanged(sender As Object, e As EventArgs) Handles numIntensityScaling2.ValueChanged
         If _loadingSim Then Exit Sub
         _simulation.IntensityBrightness = CDbl(numIntensityScaling2.Value)
         SetLinkedScalingValue(numIntensityScaling, numIntensityScaling2.Value)
