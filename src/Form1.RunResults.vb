@@ -275,7 +275,7 @@ Partial Public Class Form1
             Return
         End If
         Try
-            OpenFolderInExplorer(folder, 4)
+            OpenFolderInExplorer(folder, FVM_DETAILS)
         Catch ex As Exception
             MessageBox.Show(Me, "The video folder could not be opened:" & vbCrLf & vbCrLf & ex.Message, "Open video folder", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
@@ -288,7 +288,7 @@ Partial Public Class Form1
             Return
         End If
         Try
-            OpenFolderInExplorer(folder, 1)
+            OpenFolderInExplorer(folder, FVM_ICON)
         Catch ex As Exception
             MessageBox.Show(Me, "The image folder could not be opened:" & vbCrLf & vbCrLf & ex.Message, "Open image folder", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try

@@ -78,7 +78,7 @@ Partial Public Class Form1
         Dim value As Integer
         ' An out-of-range or non-integer entry leaves the stored size unchanged and the text shown
         ' in red.
-        If TryParseInt(box.Text, 8, 16384, value) Then
+        If TryParseInt(box.Text, SceneSettings.MinCanvasSize, SceneSettings.MaxCanvasSize, value) Then
             'if we have a valid integer we store it in the appropriate variable and remove any error tips
             'set to the width or height variable depending on which text box makes thecall.
             box.ForeColor = SystemColors.WindowText
@@ -92,8 +92,8 @@ Partial Public Class Form1
             'Put up a tooltop to tell the user to eneter something sensible.
             box.ForeColor = Color.Red
             ' The tip shows just below the box for 3 seconds.
-            _sceneTip.Show("Enter a whole number of pixels from " & 8.ToString(System.Globalization.CultureInfo.InvariantCulture) &
-                           " to " & 16384.ToString(System.Globalization.CultureInfo.InvariantCulture) & ".",
+            _sceneTip.Show("Enter a whole number of pixels from " & SceneSettings.MinCanvasSize.ToString(System.Globalization.CultureInfo.InvariantCulture) &
+                           " to " & SceneSettings.MaxCanvasSize.ToString(System.Globalization.CultureInfo.InvariantCulture) & ".",
                            box, 0, box.Height + 2, 3000)
         End If
     End Sub
@@ -681,7 +681,7 @@ Partial Public Class Form1
         ' The strip is one pixel wide and holds entries 0 to 254. NearestNeighbor with Half pixel
         ' offset gives each entry a sharp band with no blending at the edges. A 510 px bar gets 2
         ' px per entry.
-        Using strip As New Bitmap(1, 255, PixelFormat.Format32bppArgb)
+        Using strip As New Bitmap(1, ColorScheme.EntryCount, PixelFormat.Format32bppArgb)
             For i = 0 To 254
                 strip.SetPixel(0, i, scheme.GetEntry(i)) ' one pixel per table entry
             Next

@@ -7,14 +7,14 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     Private Shared Function MakeThumbnail(ByVal scheme As ColorScheme) As Bitmap
-        Dim bmp As New Bitmap(ThumbWidth, 16, PixelFormat.Format32bppArgb)
+        Dim bmp As New Bitmap(ThumbWidth, ThumbHeight, PixelFormat.Format32bppArgb)
         Using g As Graphics = Graphics.FromImage(bmp)
             ' The loop draws a fixed 120 one-pixel columns.
             For x As Integer = 0 To 119
                 ' Draw colors from low to high.
                 Dim index As Integer = CInt(x * 254 / 119)
                 Using brush As New SolidBrush(scheme.GetEntry(index))
-                    g.FillRectangle(brush, x, 0, 1, 16)
+                    g.FillRectangle(brush, x, 0, 1, ThumbHeight)
                 End Using
             Next
             ' DrawRectangle covers width + 1 pixels, so 119 by 15 outlines the 120 by 16 strip
