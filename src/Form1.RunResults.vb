@@ -7,8 +7,6 @@ Imports System.Threading
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    'Required by the Windows Form Designer
-
     ''' <summary>
     ''' Frames from a runner that is no longer current, or that arrive after the form has closed,
     ''' are disposed here. PreviewShown is still called on that path, so the runner hears back about

@@ -5,7 +5,7 @@ Imports System.Drawing.Imaging
 
 Partial Public Class Form1
     Inherits Form
-#Region "SECTION - Subroutines and functions for dealing with Scene control elements (buttons and text boxes)"
+#Region "Subroutines and functions for dealing with Scene control elements (buttons and text boxes)"
 
 
     Private Sub btnLoadSceneImage_Click(sender As Object, e As EventArgs) Handles btnLoadSceneImage.Click
@@ -188,14 +188,14 @@ Partial Public Class Form1
 #End Region
 
 
-#Region "SECTION - Subroutines and functions for dealing with Source List control elements (buttons)"
+#Region "Subroutines and functions for dealing with Source List control elements (buttons)"
     Private Sub btnEditObjectSourceList_Click(sender As Object, e As EventArgs) Handles btnEditObjectSourceList.Click
         'Bring up the Source List Tabe (rather than the Object List page)
         tabMainFunctions.SelectedTab = tabSourceList
     End Sub
 #End Region
 
-#Region "SECTION - Subroutines and functions for dealing with Color Scheme control elements (buttons and text boxes)"
+#Region "Subroutines and functions for dealing with Color Scheme control elements (buttons and text boxes)"
     Private Sub btbChooseFFolder_Click(sender As Object, e As EventArgs) Handles btbChooseFFolder.Click
         'Get the folder storing the color scheme files (.json) and pass this to the loadSchemeList routine.
         Using fbd As New FolderBrowserDialog()
