@@ -181,9 +181,8 @@ Partial Public Class Form1
     ''' </summary>
     Private Shared Function ClampToRange(box As NumericUpDown, value As Double) As Decimal
         'Ensure that the value is kept within the range of the Upper abd Lower limits - it Should be fine but justin case.
-        Dim cylinder As Decimal = If(value < CDbl(box.Minimum), box.Minimum,
+        Return If(value < CDbl(box.Minimum), box.Minimum,
                             If(value > CDbl(box.Maximum), box.Maximum, CDec(value)))
-        Return cylinder
     End Function
 #End Region
 

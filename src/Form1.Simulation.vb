@@ -615,11 +615,11 @@ Partial Public Class Form1
         'Output goes to project files, so a project should be present.
         If fileOutput AndAlso _project Is Nothing Then
             'Ask for confirmation
-            Dim f As DialogResult = MessageBox.Show(Me,
+            Dim answer As DialogResult = MessageBox.Show(Me,
                 "The videos are saved in the output folder of the project, so the " &
                 "project must be saved first." & vbCrLf & vbCrLf & "Save the project now?",
                 "Start simulation", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-            If f <> DialogResult.Yes OrElse Not SaveProject() Then
+            If answer <> DialogResult.Yes OrElse Not SaveProject() Then
                 Exit Sub
             End If
             settings = _simulation 'refresh settings for new project file
@@ -668,11 +668,11 @@ Partial Public Class Form1
                 ". The field will stay empty."
         End If
         If warning.Length > 0 Then
-            Dim f As DialogResult = MessageBox.Show(Me, warning & vbCrLf & vbCrLf & _
+            Dim answer As DialogResult = MessageBox.Show(Me, warning & vbCrLf & vbCrLf & _
                                                     "Run the simulation anyway?", "Start simulation", _
                                                     MessageBoxButtons.YesNo, MessageBoxIcon.Question, _
                                                     MessageBoxDefaultButton.Button2)
-            If f <> DialogResult.Yes Then
+            If answer <> DialogResult.Yes Then
                 Exit Sub
             End If
         End If
