@@ -7,8 +7,6 @@ Imports System.Threading
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    'Required by the Windows Form Designer
-
     ''' <summary>
     ''' Frames from a runner that is no longer current, or that arrive after the form has closed,
     ''' are disposed here. PreviewShown is still called on that path, so the runner hears back about
@@ -275,7 +273,7 @@ Partial Public Class Form1
             Return
         End If
         Try
-            OpenFolderInExplorer(folder, 4)
+            OpenFolderInExplorer(folder, FVM_DETAILS)
         Catch ex As Exception
             MessageBox.Show(Me, "The video folder could not be opened:" & vbCrLf & vbCrLf & ex.Message, "Open video folder", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
@@ -288,7 +286,7 @@ Partial Public Class Form1
             Return
         End If
         Try
-            OpenFolderInExplorer(folder, 1)
+            OpenFolderInExplorer(folder, FVM_ICON)
         Catch ex As Exception
             MessageBox.Show(Me, "The image folder could not be opened:" & vbCrLf & vbCrLf & ex.Message, "Open image folder", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try

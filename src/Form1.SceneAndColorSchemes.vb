@@ -5,10 +5,10 @@ Imports System.Drawing.Imaging
 
 Partial Public Class Form1
     Inherits Form
-#Region "SECTION - Subroutines and functions for dealing with Scene control elements (buttons and text boxes)"
+#Region "Subroutines and functions for dealing with Scene control elements (buttons and text boxes)"
 
 
-    Private Sub btnLOadSceneImage_Click(sender As Object, e As EventArgs) Handles btnLoadSceneImage.Click
+    Private Sub btnLoadSceneImage_Click(sender As Object, e As EventArgs) Handles btnLoadSceneImage.Click
         'choose the folder where the scene image is stored
         Dim startFolder As String = If(_project Is Nothing, "", _project.FolderPath)
         'We will need to verify file location if we have an open project
@@ -78,7 +78,7 @@ Partial Public Class Form1
         Dim value As Integer
         ' An out-of-range or non-integer entry leaves the stored size unchanged and the text shown
         ' in red.
-        If TryParseInt(box.Text, 8, 16384, value) Then
+        If TryParseInt(box.Text, SceneSettings.MinCanvasSize, SceneSettings.MaxCanvasSize, value) Then
             'if we have a valid integer we store it in the appropriate variable and remove any error tips
             'set to the width or height variable depending on which text box makes thecall.
             box.ForeColor = SystemColors.WindowText
@@ -92,8 +92,8 @@ Partial Public Class Form1
             'Put up a tooltop to tell the user to eneter something sensible.
             box.ForeColor = Color.Red
             ' The tip shows just below the box for 3 seconds.
-            _sceneTip.Show("Enter a whole number of pixels from " & 8.ToString(System.Globalization.CultureInfo.InvariantCulture) &
-                           " to " & 16384.ToString(System.Globalization.CultureInfo.InvariantCulture) & ".",
+            _sceneTip.Show("Enter a whole number of pixels from " & SceneSettings.MinCanvasSize.ToString(System.Globalization.CultureInfo.InvariantCulture) &
+                           " to " & SceneSettings.MaxCanvasSize.ToString(System.Globalization.CultureInfo.InvariantCulture) & ".",
                            box, 0, box.Height + 2, 3000)
         End If
     End Sub
@@ -149,7 +149,7 @@ Partial Public Class Form1
         End Try
         ShowDampingValidity()
     End Sub
-    Private Sub chkUseSources_CheckedChanged(sender As Object, e As EventArgs) Handles chkUseImageSources.CheckedChanged
+    Private Sub chkUseImageSources_CheckedChanged(sender As Object, e As EventArgs) Handles chkUseImageSources.CheckedChanged
         'Check or Uncheck the use image sources as sources of waves - the check box must have triggered this.
         If _loadingScene Then Return
         _scene.UseSources = chkUseImageSources.Checked
@@ -181,21 +181,20 @@ Partial Public Class Form1
     ''' </summary>
     Private Shared Function ClampToRange(box As NumericUpDown, value As Double) As Decimal
         'Ensure that the value is kept within the range of the Upper abd Lower limits - it Should be fine but justin case.
-        Dim cylinder As Decimal = If(value < CDbl(box.Minimum), box.Minimum,
+        Return If(value < CDbl(box.Minimum), box.Minimum,
                             If(value > CDbl(box.Maximum), box.Maximum, CDec(value)))
-        Return cylinder
     End Function
 #End Region
 
 
-#Region "SECTION - Subroutines and functions for dealing with Source List control elements (buttons)"
-    Private Sub btnEditSourceList_Click(sender As Object, e As EventArgs) Handles btnEditObjectSourceList.Click
+#Region "Subroutines and functions for dealing with Source List control elements (buttons)"
+    Private Sub btnEditObjectSourceList_Click(sender As Object, e As EventArgs) Handles btnEditObjectSourceList.Click
         'Bring up the Source List Tabe (rather than the Object List page)
         tabMainFunctions.SelectedTab = tabSourceList
     End Sub
 #End Region
 
-#Region "SECTION - Subroutines and functions for dealing with Color Scheme control elements (buttons and text boxes)"
+#Region "Subroutines and functions for dealing with Color Scheme control elements (buttons and text boxes)"
     Private Sub btbChooseFFolder_Click(sender As Object, e As EventArgs) Handles btbChooseFFolder.Click
         'Get the folder storing the color scheme files (.json) and pass this to the loadSchemeList routine.
         Using fbd As New FolderBrowserDialog()
@@ -681,7 +680,7 @@ Partial Public Class Form1
         ' The strip is one pixel wide and holds entries 0 to 254. NearestNeighbor with Half pixel
         ' offset gives each entry a sharp band with no blending at the edges. A 510 px bar gets 2
         ' px per entry.
-        Using strip As New Bitmap(1, 255, PixelFormat.Format32bppArgb)
+        Using strip As New Bitmap(1, ColorScheme.EntryCount, PixelFormat.Format32bppArgb)
             For i = 0 To 254
                 strip.SetPixel(0, i, scheme.GetEntry(i)) ' one pixel per table entry
             Next

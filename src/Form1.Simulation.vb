@@ -7,14 +7,14 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     Private Shared Function MakeThumbnail(ByVal scheme As ColorScheme) As Bitmap
-        Dim bmp As New Bitmap(ThumbWidth, 16, PixelFormat.Format32bppArgb)
+        Dim bmp As New Bitmap(ThumbWidth, ThumbHeight, PixelFormat.Format32bppArgb)
         Using g As Graphics = Graphics.FromImage(bmp)
             ' The loop draws a fixed 120 one-pixel columns.
             For x As Integer = 0 To 119
                 ' Draw colors from low to high.
                 Dim index As Integer = CInt(x * 254 / 119)
                 Using brush As New SolidBrush(scheme.GetEntry(index))
-                    g.FillRectangle(brush, x, 0, 1, 16)
+                    g.FillRectangle(brush, x, 0, 1, ThumbHeight)
                 End Using
             Next
             ' DrawRectangle covers width + 1 pixels, so 119 by 15 outlines the 120 by 16 strip
@@ -288,7 +288,7 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Private Sub numScaleFieldValues_ValueChanged(sender As Object, e As EventArgs) Handles numFieldScaling.ValueChanged
+    Private Sub numFieldScaling_ValueChanged(sender As Object, e As EventArgs) Handles numFieldScaling.ValueChanged
         If _loadingSim Then Exit Sub
         _simulation.FieldBrightness = CDbl(numFieldScaling.Value)
         ' The mirror is set with the flag raised, so the linked box does not write the value again
@@ -297,7 +297,7 @@ Partial Public Class Form1
         MarkProjectChanged()
     End Sub
 
-    Private Sub numScaleFieldValues2_ValueChanged(sender As Object, e As EventArgs) Handles numFieldScaling2.ValueChanged
+    Private Sub numFieldScaling2_ValueChanged(sender As Object, e As EventArgs) Handles numFieldScaling2.ValueChanged
         If _loadingSim Then Exit Sub
         _simulation.FieldBrightness = CDbl(numFieldScaling2.Value)
         SetLinkedScalingValue(numFieldScaling, numFieldScaling2.Value)
@@ -334,14 +334,14 @@ Partial Public Class Form1
         MarkProjectChanged()
     End Sub
 
-    Private Sub numScaleIntensity_ValueChanged(sender As Object, e As EventArgs) Handles numIntensityScaling.ValueChanged
+    Private Sub numIntensityScaling_ValueChanged(sender As Object, e As EventArgs) Handles numIntensityScaling.ValueChanged
         If _loadingSim Then Exit Sub
         _simulation.IntensityBrightness = CDbl(numIntensityScaling.Value)
         SetLinkedScalingValue(numIntensityScaling2, numIntensityScaling.Value)
         MarkProjectChanged()
     End Sub
 
-    Private Sub numScaleIntensity2_ValueChanged(sender As Object, e As EventArgs) Handles numIntensityScaling2.ValueChanged
+    Private Sub numIntensityScaling2_ValueChanged(sender As Object, e As EventArgs) Handles numIntensityScaling2.ValueChanged
         If _loadingSim Then Exit Sub
         _simulation.IntensityBrightness = CDbl(numIntensityScaling2.Value)
         SetLinkedScalingValue(numIntensityScaling, numIntensityScaling2.Value)
@@ -615,11 +615,11 @@ Partial Public Class Form1
         'Output goes to project files, so a project should be present.
         If fileOutput AndAlso _project Is Nothing Then
             'Ask for confirmation
-            Dim f As DialogResult = MessageBox.Show(Me,
+            Dim answer As DialogResult = MessageBox.Show(Me,
                 "The videos are saved in the output folder of the project, so the " &
                 "project must be saved first." & vbCrLf & vbCrLf & "Save the project now?",
                 "Start simulation", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-            If f <> DialogResult.Yes OrElse Not SaveProject() Then
+            If answer <> DialogResult.Yes OrElse Not SaveProject() Then
                 Exit Sub
             End If
             settings = _simulation 'refresh settings for new project file
@@ -668,11 +668,11 @@ Partial Public Class Form1
                 ". The field will stay empty."
         End If
         If warning.Length > 0 Then
-            Dim f As DialogResult = MessageBox.Show(Me, warning & vbCrLf & vbCrLf & _
+            Dim answer As DialogResult = MessageBox.Show(Me, warning & vbCrLf & vbCrLf & _
                                                     "Run the simulation anyway?", "Start simulation", _
                                                     MessageBoxButtons.YesNo, MessageBoxIcon.Question, _
                                                     MessageBoxDefaultButton.Button2)
-            If f <> DialogResult.Yes Then
+            If answer <> DialogResult.Yes Then
                 Exit Sub
             End If
         End If
