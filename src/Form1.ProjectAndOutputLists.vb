@@ -125,7 +125,7 @@ Partial Public Class Form1
     End Sub
 
     ' asks for a name (default) and creates a new project in the project root
-    Private Sub btnNewProject2_Click(sender As Object, e As EventArgs) Handles btnNewProject.Click, NewToolStripMenuItem.Click
+    Private Sub btnNewProject_Click(sender As Object, e As EventArgs) Handles btnNewProject.Click, NewToolStripMenuItem.Click
 
         ' This handler also serves the menu item, which UpdateProjectListButtons does not disable,
         ' so the missing root must be checked here as well.
