@@ -3,7 +3,7 @@ Imports System.IO
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-#Region "project list v2"
+#Region "project list"
 
     'populates a project list view from the given project entries - used for the project manager project list
     Private Sub PopulateProjectListView(list As ListView, entries As List(Of ProjectListEntry))
@@ -61,7 +61,7 @@ Partial Public Class Form1
 
     End Sub
 
-    ' rebuilds and repopulates the tab 7 project list, and updates the button states
+    ' rebuilds and repopulates the Settings tab project list, and updates the button states
     Private Sub RefreshProjectList()
 
         ' The name is read before the list is repopulated, because repopulating clears the items
@@ -84,7 +84,7 @@ Partial Public Class Form1
 
     End Sub
 
-    ' column header click on the tab 7 project list - sort by the clicked column and repopulate the view
+    ' column header click on the Settings tab project list - sort by the clicked column and repopulate the view
     Private Sub lstAllProjects_ColumnClick(sender As Object, e As ColumnClickEventArgs) Handles lstAllProjects.ColumnClick
 
         ' Clicking the current column reverses its direction, and clicking another column starts
@@ -100,7 +100,7 @@ Partial Public Class Form1
 
     End Sub
 
-    'updates the tab 7 project list column headers to reflect the current sort column and direction
+    'updates the Settings tab project list column headers to reflect the current sort column and direction
     Private Sub UpdateProjectListSortHeaders()
 
         ' The arrow is only added to the header of the sorted column, where 0 is the name column
@@ -196,7 +196,7 @@ Partial Public Class Form1
 
     End Sub
 
-    'returns the folder path of the project selected in tab 7 - empty when nothing is selected
+    'returns the folder path of the project selected on the Settings tab - empty when nothing is selected
     Private Function SelectedProjectFolder() As String
 
         Dim name = SelectedProjectName(lstAllProjects)
@@ -344,9 +344,9 @@ Partial Public Class Form1
 #End Region
 
 
-#Region "saved outputs 2.0"
+#Region "saved outputs"
 
-    ' adds the project list, the output file lists and the preview panel to tab 5
+    ' adds the project list, the output file lists and the preview panel to the output tab
     Private Sub InitializeOutputsTab()
 
         ' the preview panel on the right gets an image control which fills it - preview images are 
@@ -364,7 +364,7 @@ Partial Public Class Form1
 
     End Sub
 
-    ' rebuilds and repopulates the tab 5 project list
+    ' rebuilds and repopulates the output tab project list
     Private Sub RefreshOutputProjectList(Optional preferredName As String = "")
 
         ' keep the selection if possible, but give an explicitly requested name priority
@@ -381,7 +381,7 @@ Partial Public Class Form1
 
     End Sub
 
-    ' column header click on the tab 5 project list - sort by the clicked column and repopulate the view
+    ' column header click on the output tab project list - sort by the clicked column and repopulate the view
     Private Sub lstAllProjects3_ColumnClick(sender As Object, e As ColumnClickEventArgs) Handles lstAllProjects3.ColumnClick
 
         If e.Column = _outputProjectSortColumn Then
@@ -395,7 +395,7 @@ Partial Public Class Form1
 
     End Sub
 
-    ' updates the tab 5 project list column headers to reflect the current sort column and direction
+    ' updates the output tab project list column headers to reflect the current sort column and direction
     Private Sub UpdateOutputProjectSortHeaders()
 
         Dim arrow = If(_outputProjectSortAscending, " ^", " v")
@@ -405,7 +405,7 @@ Partial Public Class Form1
     End Sub
 
     Private Function SelectedOutputProjectFolder() As String
-        'returns the folder path of the project selected in tab 5 - empty when nothing is selected
+        'returns the folder path of the project selected on the output tab - empty when nothing is selected
         Dim name = SelectedProjectName(lstAllProjects3)
         If name.Length = 0 Then Return ""
 
@@ -442,7 +442,7 @@ Partial Public Class Form1
 
 #Region "file lists"
 
-    ' (re)populates a tab 5 file list from the given subfolder of the selected project,
+    ' (re)populates an output tab file list from the given subfolder of the selected project,
     ' listing all files with one of the given extensions, sorted on the requested column
     Private Sub FillFileList(list As ListView, projectFolder As String, subfolderName As String,
                              extensions As String(), sortColumn As Integer, sortAscending As Boolean)
@@ -571,7 +571,7 @@ Partial Public Class Form1
 
     End Sub
 
-    ' column header click on the tab 5 scene list - sort by the clicked column and repopulate the view
+    ' column header click on the output tab scene list - sort by the clicked column and repopulate the view
     Private Sub lstScenes_ColumnClick(sender As Object, e As ColumnClickEventArgs) Handles lstScenes.ColumnClick
 
         ' The sort fields are passed ByRef, so ToggleFileSort updates the fields themselves before
@@ -581,7 +581,7 @@ Partial Public Class Form1
 
     End Sub
 
-    ' column header click on the tab 5 image list - sort by the clicked column and repopulate the view
+    ' column header click on the output tab image list - sort by the clicked column and repopulate the view
     Private Sub lstImages_ColumnClick(sender As Object, e As ColumnClickEventArgs) Handles lstImages.ColumnClick
 
         ToggleFileSort(_imageSortColumn, _imageSortAscending, e.Column)
@@ -589,7 +589,7 @@ Partial Public Class Form1
 
     End Sub
 
-    ' column header click on the tab 5 video list - sort by the clicked column and repopulate the view
+    ' column header click on the output tab video list - sort by the clicked column and repopulate the view
     Private Sub lstVideo_ColumnClick(sender As Object, e As ColumnClickEventArgs) Handles lstVideo.ColumnClick
 
         ToggleFileSort(_videoSortColumn, _videoSortAscending, e.Column)
@@ -609,7 +609,7 @@ Partial Public Class Form1
 
     End Sub
 
-    ' clears the selection of every file list on tab 5, except the one that is about to take the selection
+    ' clears the selection of every file list on the output tab, except the one that is about to take the selection
     Private Sub ClearOtherFileListSelections(active As ListView)
 
         ' The flag makes the other lists' SelectedIndexChanged handlers return at once while their
@@ -651,7 +651,7 @@ Partial Public Class Form1
 
     End Sub
 
-    ' shows the file selected in the given list in the preview panel on the right side of tab 5
+    ' shows the file selected in the given list in the preview panel on the right side of the output tab
     Private Sub ShowOutputPreview(list As ListView)
 
         ' With no selection the current preview is left as it is. With several files selected, the
@@ -732,9 +732,9 @@ Partial Public Class Form1
 #End Region
 
 
-#Region "delete and load files - list buttons (tab 5 right hand side)"
+#Region "delete and load files - list buttons (output tab right hand side)"
 
-    ' permanently deletes the file(s) selected in the scene list on tab 5
+    ' permanently deletes the file(s) selected in the scene list on the output tab
     Private Sub btnDeleteScene_Click(sender As Object, e As EventArgs) Handles btnDeleteScene.Click
 
         If lstScenes.SelectedItems.Count = 0 Then
@@ -752,7 +752,7 @@ Partial Public Class Form1
         ' the scene image file of the project loaded in the settings, if it is described by a scene image file
         Dim loadedIsSelected = _project IsNot Nothing AndAlso
             String.Equals(_project.FolderPath, SelectedOutputProjectFolder(), StringComparison.OrdinalIgnoreCase)
-        ' A loaded image only counts when tab 5 shows the open project and its scene uses an image
+        ' A loaded image only counts when the output tab shows the open project and its scene uses an image
         ' file. Otherwise the path is empty and no warning is added.
         Dim loadedImagePath = If(loadedIsSelected AndAlso _scene.UseImage,
             SceneSettings.ToFullPath(_project.FolderPath, _scene.ImageFile), "")
@@ -790,7 +790,7 @@ Partial Public Class Form1
 
     Private Sub btnLoadExternal_Click(sender As Object, e As EventArgs) Handles btnLoadExternal.Click
         btnLOadSceneImage_Click(sender, e)
-        ' The file lists only show the folders of the project selected on tab 5, so they are
+        ' The file lists only show the folders of the project selected on the output tab, so they are
         ' refreshed only when that project is the open one.
         If _project IsNot Nothing AndAlso
            String.Equals(_project.FolderPath, SelectedOutputProjectFolder(), StringComparison.OrdinalIgnoreCase) Then
@@ -798,7 +798,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    ' permanently deletes the image(s) selected in the image list on tab 5
+    ' permanently deletes the image(s) selected in the image list on the output tab
     Private Sub btnDeleteImages_Click(sender As Object, e As EventArgs) Handles btnDeleteImages.Click
 
         DeleteSelectedImages()
@@ -815,7 +815,7 @@ Partial Public Class Form1
 
     End Sub
 
-    ' permanently deletes the image(s) currently selected in the image list of tab 5
+    ' permanently deletes the image(s) currently selected in the image list of the output tab
     Private Sub DeleteSelectedImages()
 
         If lstImages.SelectedItems.Count = 0 Then
@@ -850,9 +850,9 @@ Partial Public Class Form1
 
 #End Region
 
-#Region "copy to clipboard (tab 5 right hand side)"
+#Region "copy to clipboard (output tab right hand side)"
 
-    ' copies the file selected in the image list on tab 5 to the system clipboard
+    ' copies the file selected in the image list on the output tab to the system clipboard
     Private Sub btnCopyToClipboard_Click(sender As Object, e As EventArgs) Handles btnCopyToClipboard.Click
 
         ' Copying only works with exactly one selected image, matching the button state.
@@ -882,7 +882,7 @@ Partial Public Class Form1
 
 #End Region
 
-#Region "very left hand side buttons (tab 5)"
+#Region "very left hand side buttons (output tab)"
 
     Private Sub btnOpenImageFolder2_Click(sender As Object, e As EventArgs) Handles btnOpenImageFolder2.Click
 
