@@ -80,7 +80,7 @@ Partial Public Class Form1
 
         ' --- List of color schemes ---
         ' 32-bit depth for crisp ARGB previews.
-        _thumbs.ImageSize = New Size(ThumbWidth, 16)
+        _thumbs.ImageSize = New Size(ThumbWidth, ThumbHeight)
         ' 32-bit depth keeps the alpha channel of the thumbnails.
         _thumbs.ColorDepth = ColorDepth.Depth32Bit
 

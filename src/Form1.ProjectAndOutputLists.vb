@@ -894,7 +894,7 @@ Partial Public Class Form1
         End If
 
         Try
-            OpenFolderInExplorer(Path.Combine(projectFolder, "output_frames"), 1)
+            OpenFolderInExplorer(Path.Combine(projectFolder, "output_frames"), FVM_ICON)
         Catch ex As Exception
             MessageBox.Show(Me, "The image folder could not be opened:" & vbCrLf & vbCrLf & ex.Message,
                 "Open image folder", MessageBoxButtons.OK, MessageBoxIcon.Warning)

@@ -124,7 +124,7 @@ Partial Public Class Form1
         End If
 
         Try
-            OpenFolderInExplorer(IO.Path.Combine(projectFolder, "output_video"), 4)
+            OpenFolderInExplorer(IO.Path.Combine(projectFolder, "output_video"), FVM_DETAILS)
         Catch ex As Exception
             MessageBox.Show(Me, "The video folder could not be opened:" & vbCrLf & vbCrLf & ex.Message, _
                             "Open video folder", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -705,7 +705,7 @@ Partial Public Class Form1
 
     ' Empty string when the damping edge size is a workable value, otherwise a complaint.
     Private Function DampingProblem(ByVal text As String, ByRef value As Integer) As String
-        If Not TryParseInt(text, 1, 8192, value) Then
+        If Not TryParseInt(text, 1, SceneSettings.MaxDampingEdgeSize, value) Then
             Return "Enter a whole number of pixels, 1 or more."
         End If
 
