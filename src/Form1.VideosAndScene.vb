@@ -543,25 +543,25 @@ Partial Public Class Form1
             Dim glowStride As Integer = glowData.Stride
             Dim h As Integer = frame.Height
             Dim w As Integer = frame.Width
-            Dim ob(outStride * h - 1) As Byte
-            Dim ob2(glowStride * h - 1) As Byte
-            Marshal.Copy(outData.Scan0, ob, 0, ob.Length)
-            Marshal.Copy(glowData.Scan0, ob2, 0, ob2.Length)
+            Dim outBytes(outStride * h - 1) As Byte
+            Dim glowBytes(glowStride * h - 1) As Byte
+            Marshal.Copy(outData.Scan0, outBytes, 0, outBytes.Length)
+            Marshal.Copy(glowData.Scan0, glowBytes, 0, glowBytes.Length)
 
             For y As Integer = 0 To h - 1
-                Dim so As Integer = y * outStride
-                Dim sm As Integer = y * glowStride
+                Dim outRow As Integer = y * outStride
+                Dim glowRow As Integer = y * glowStride
                 For x As Integer = 0 To w - 1
-                    Dim ls As Integer = so + x * channels
-                    Dim lm As Integer = sm + x * 3
+                    Dim outPos As Integer = outRow + x * channels
+                    Dim glowPos As Integer = glowRow + x * 3
                     ' This is an additive blend with clipping. A frame byte of 200 plus a glow
                     ' byte of 100 at gain 0.8 gives 280, which is stored as 255.
-                    ob(ls) = CByte(Math.Min(255.0, ob(ls) + ob2(lm) * brightness))
-                    ob(ls + 1) = CByte(Math.Min(255.0, ob(ls + 1) + ob2(lm + 1) * brightness))
-                    ob(ls + 2) = CByte(Math.Min(255.0, ob(ls + 2) + ob2(lm + 2) * brightness))
+                    outBytes(outPos) = CByte(Math.Min(255.0, outBytes(outPos) + glowBytes(glowPos) * brightness))
+                    outBytes(outPos + 1) = CByte(Math.Min(255.0, outBytes(outPos + 1) + glowBytes(glowPos + 1) * brightness))
+                    outBytes(outPos + 2) = CByte(Math.Min(255.0, outBytes(outPos + 2) + glowBytes(glowPos + 2) * brightness))
                 Next
             Next
-            Marshal.Copy(ob, 0, outData.Scan0, ob.Length)
+            Marshal.Copy(outBytes, 0, outData.Scan0, outBytes.Length)
         Finally
             output.UnlockBits(outData)
             overlay.UnlockBits(glowData)
