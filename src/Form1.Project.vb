@@ -71,11 +71,11 @@ Partial Public Class Form1
                                      btnColor7, btnColor8, btnColor9}
         Debug.Assert(_stopButtons.Length = 9, "The number of Color buttons must equal ColorScheme.StopCount.")
 
-        For Each SchemButton In _stopButtons
-            SchemButton.UseVisualStyleBackColor = False
-            SchemButton.FlatStyle = FlatStyle.Flat
-            SchemButton.FlatAppearance.BorderSize = 1
-            SchemButton.FlatAppearance.BorderColor = Color.Black
+        For Each stopButton In _stopButtons
+            stopButton.UseVisualStyleBackColor = False
+            stopButton.FlatStyle = FlatStyle.Flat
+            stopButton.FlatAppearance.BorderSize = 1
+            stopButton.FlatAppearance.BorderColor = Color.Black
         Next
 
         ' --- List of color schemes ---
