@@ -693,10 +693,10 @@ Partial Public Class Form1
 
         Try
             ' render as large as possible within the preview area
-            Dim sz = Math.Max(64, _outputPreviewPic.ClientSize.Width)
-            Dim st = Math.Max(64, _outputPreviewPic.ClientSize.Height)
+            Dim previewWidth = Math.Max(64, _outputPreviewPic.ClientSize.Width)
+            Dim previewHeight = Math.Max(64, _outputPreviewPic.ClientSize.Height)
             ' The preview is marked as a video so the share button can reflect that.
-            SetOutputPreviewImage(GetShellThumbnail(path, sz, st), True)
+            SetOutputPreviewImage(GetShellThumbnail(path, previewWidth, previewHeight), True)
         Catch ex As Exception
             ClearOutputPreview()
             ' if the video format is not recognised: don't show a preview
