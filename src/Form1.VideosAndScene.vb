@@ -458,20 +458,20 @@ Partial Public Class Form1
                     Dim dstHere As Integer = y * glowStride
 
                     For x As Integer = 1 To w - 2
-                        ' so, sm and sb point at the left neighbour (column x - 1) in the rows
+                        ' aboveLeft, hereLeft and belowLeft point at the left neighbour (column x - 1) in the rows
                         ' above, at and below. Adding 3 and 6 reaches the centre and right
                         ' columns, while the output byte sits at column x.
-                        Dim so As Integer = srcAbove + (x - 1) * 3
-                        Dim sm As Integer = srcHere + (x - 1) * 3
-                        Dim sb As Integer = srcBelow + (x - 1) * 3
+                        Dim aboveLeft As Integer = srcAbove + (x - 1) * 3
+                        Dim hereLeft As Integer = srcHere + (x - 1) * 3
+                        Dim belowLeft As Integer = srcBelow + (x - 1) * 3
                         Dim d As Integer = dstHere + x * 3
 
                         ' Each of the three bytes of a 24 bpp pixel is filtered on its own, so
                         ' colored edges keep their hue.
                         For c As Integer = 0 To 2
-                            Dim tl As Integer = src(so + c) : Dim tc As Integer = src(so + 3 + c) : Dim tr As Integer = src(so + 6 + c)
-                            Dim ml As Integer = src(sm + c) : Dim mr As Integer = src(sm + 6 + c)
-                            Dim bl As Integer = src(sb + c) : Dim bc As Integer = src(sb + 3 + c) : Dim br As Integer = src(sb + 6 + c)
+                            Dim tl As Integer = src(aboveLeft + c) : Dim tc As Integer = src(aboveLeft + 3 + c) : Dim tr As Integer = src(aboveLeft + 6 + c)
+                            Dim ml As Integer = src(hereLeft + c) : Dim mr As Integer = src(hereLeft + 6 + c)
+                            Dim bl As Integer = src(belowLeft + c) : Dim bc As Integer = src(belowLeft + 3 + c) : Dim br As Integer = src(belowLeft + 6 + c)
 
                             ' Sobel kernels on the 3x3 neighbourhood. A hard vertical step from 0
                             ' to 255 gives gx = 255 + 2*255 + 255 = 1020 and gy = 0, and 1020 *
