@@ -79,7 +79,7 @@ Partial Public Class Form1
         Next
 
         ' --- List of color schemes ---
-        ' 32-bit depth for crisp ARGB previews.
+        ' Each thumbnail is ThumbWidth x ThumbHeight pixels.
         _thumbs.ImageSize = New Size(ThumbWidth, ThumbHeight)
         ' 32-bit depth keeps the alpha channel of the thumbnails.
         _thumbs.ColorDepth = ColorDepth.Depth32Bit
