@@ -466,7 +466,7 @@ Partial Public Class Form1
             box.Minimum = 0.001D
             box.Maximum = 1000000D
             box.Increment = 0.1D
-            box.SetBounds(12, 60, 110, SourceCheckWidth)
+            box.SetBounds(12, 60, 110, 22)
             ' Clamp the (possibly imported) value into the allowed range
             Dim shown As Double = Math.Max(CDbl(box.Minimum), Math.Min(CDbl(box.Maximum), current))
             box.Value = CDec(shown)
@@ -513,7 +513,7 @@ Partial Public Class Form1
             info.SetBounds(12, 10, 316, 20)
 
             Dim box As New TextBox()
-            box.SetBounds(12, 34, 316, SourceCheckWidth)
+            box.SetBounds(12, 34, 316, 22)
             box.Text = defaultValue
             ' Selecting the default text makes typing replace it.
             box.SelectAll()
