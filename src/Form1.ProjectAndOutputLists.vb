@@ -5,7 +5,7 @@ Partial Public Class Form1
 
 #Region "project list"
 
-    'populates a project list view from the given project entries - used for the project manager project list
+    'populates a project list view from the given project entries - used for both the Settings tab and the output tab project lists
     Private Sub PopulateProjectListView(list As ListView, entries As List(Of ProjectListEntry))
 
         ' EndUpdate sits in the Finally block, so the list is never left with drawing suspended,
