@@ -71,16 +71,16 @@ Partial Public Class Form1
                                      btnColor7, btnColor8, btnColor9}
         Debug.Assert(_stopButtons.Length = 9, "The number of Color buttons must equal ColorScheme.StopCount.")
 
-        For Each SchemButton In _stopButtons
-            SchemButton.UseVisualStyleBackColor = False
-            SchemButton.FlatStyle = FlatStyle.Flat
-            SchemButton.FlatAppearance.BorderSize = 1
-            SchemButton.FlatAppearance.BorderColor = Color.Black
+        For Each stopButton In _stopButtons
+            stopButton.UseVisualStyleBackColor = False
+            stopButton.FlatStyle = FlatStyle.Flat
+            stopButton.FlatAppearance.BorderSize = 1
+            stopButton.FlatAppearance.BorderColor = Color.Black
         Next
 
         ' --- List of color schemes ---
-        ' 32-bit depth for crisp ARGB previews.
-        _thumbs.ImageSize = New Size(ThumbWidth, 16)
+        ' Each thumbnail is ThumbWidth x ThumbHeight pixels.
+        _thumbs.ImageSize = New Size(ThumbWidth, ThumbHeight)
         ' 32-bit depth keeps the alpha channel of the thumbnails.
         _thumbs.ColorDepth = ColorDepth.Depth32Bit
 
@@ -466,7 +466,7 @@ Partial Public Class Form1
             box.Minimum = 0.001D
             box.Maximum = 1000000D
             box.Increment = 0.1D
-            box.SetBounds(12, 60, 110, SourceCheckWidth)
+            box.SetBounds(12, 60, 110, 22)
             ' Clamp the (possibly imported) value into the allowed range
             Dim shown As Double = Math.Max(CDbl(box.Minimum), Math.Min(CDbl(box.Maximum), current))
             box.Value = CDec(shown)
@@ -513,7 +513,7 @@ Partial Public Class Form1
             info.SetBounds(12, 10, 316, 20)
 
             Dim box As New TextBox()
-            box.SetBounds(12, 34, 316, SourceCheckWidth)
+            box.SetBounds(12, 34, 316, 22)
             box.Text = defaultValue
             ' Selecting the default text makes typing replace it.
             box.SelectAll()

@@ -124,7 +124,7 @@ Partial Public Class Form1
         End If
 
         Try
-            OpenFolderInExplorer(IO.Path.Combine(projectFolder, "output_video"), 4)
+            OpenFolderInExplorer(IO.Path.Combine(projectFolder, "output_video"), FVM_DETAILS)
         Catch ex As Exception
             MessageBox.Show(Me, "The video folder could not be opened:" & vbCrLf & vbCrLf & ex.Message, _
                             "Open video folder", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -458,20 +458,20 @@ Partial Public Class Form1
                     Dim dstHere As Integer = y * glowStride
 
                     For x As Integer = 1 To w - 2
-                        ' so, sm and sb point at the left neighbour (column x - 1) in the rows
+                        ' aboveLeft, hereLeft and belowLeft point at the left neighbour (column x - 1) in the rows
                         ' above, at and below. Adding 3 and 6 reaches the centre and right
                         ' columns, while the output byte sits at column x.
-                        Dim so As Integer = srcAbove + (x - 1) * 3
-                        Dim sm As Integer = srcHere + (x - 1) * 3
-                        Dim sb As Integer = srcBelow + (x - 1) * 3
+                        Dim aboveLeft As Integer = srcAbove + (x - 1) * 3
+                        Dim hereLeft As Integer = srcHere + (x - 1) * 3
+                        Dim belowLeft As Integer = srcBelow + (x - 1) * 3
                         Dim d As Integer = dstHere + x * 3
 
                         ' Each of the three bytes of a 24 bpp pixel is filtered on its own, so
                         ' colored edges keep their hue.
                         For c As Integer = 0 To 2
-                            Dim tl As Integer = src(so + c) : Dim tc As Integer = src(so + 3 + c) : Dim tr As Integer = src(so + 6 + c)
-                            Dim ml As Integer = src(sm + c) : Dim mr As Integer = src(sm + 6 + c)
-                            Dim bl As Integer = src(sb + c) : Dim bc As Integer = src(sb + 3 + c) : Dim br As Integer = src(sb + 6 + c)
+                            Dim tl As Integer = src(aboveLeft + c) : Dim tc As Integer = src(aboveLeft + 3 + c) : Dim tr As Integer = src(aboveLeft + 6 + c)
+                            Dim ml As Integer = src(hereLeft + c) : Dim mr As Integer = src(hereLeft + 6 + c)
+                            Dim bl As Integer = src(belowLeft + c) : Dim bc As Integer = src(belowLeft + 3 + c) : Dim br As Integer = src(belowLeft + 6 + c)
 
                             ' Sobel kernels on the 3x3 neighbourhood. A hard vertical step from 0
                             ' to 255 gives gx = 255 + 2*255 + 255 = 1020 and gy = 0, and 1020 *
@@ -543,25 +543,25 @@ Partial Public Class Form1
             Dim glowStride As Integer = glowData.Stride
             Dim h As Integer = frame.Height
             Dim w As Integer = frame.Width
-            Dim ob(outStride * h - 1) As Byte
-            Dim ob2(glowStride * h - 1) As Byte
-            Marshal.Copy(outData.Scan0, ob, 0, ob.Length)
-            Marshal.Copy(glowData.Scan0, ob2, 0, ob2.Length)
+            Dim outBytes(outStride * h - 1) As Byte
+            Dim glowBytes(glowStride * h - 1) As Byte
+            Marshal.Copy(outData.Scan0, outBytes, 0, outBytes.Length)
+            Marshal.Copy(glowData.Scan0, glowBytes, 0, glowBytes.Length)
 
             For y As Integer = 0 To h - 1
-                Dim so As Integer = y * outStride
-                Dim sm As Integer = y * glowStride
+                Dim outRow As Integer = y * outStride
+                Dim glowRow As Integer = y * glowStride
                 For x As Integer = 0 To w - 1
-                    Dim ls As Integer = so + x * channels
-                    Dim lm As Integer = sm + x * 3
+                    Dim outPos As Integer = outRow + x * channels
+                    Dim glowPos As Integer = glowRow + x * 3
                     ' This is an additive blend with clipping. A frame byte of 200 plus a glow
                     ' byte of 100 at gain 0.8 gives 280, which is stored as 255.
-                    ob(ls) = CByte(Math.Min(255.0, ob(ls) + ob2(lm) * brightness))
-                    ob(ls + 1) = CByte(Math.Min(255.0, ob(ls + 1) + ob2(lm + 1) * brightness))
-                    ob(ls + 2) = CByte(Math.Min(255.0, ob(ls + 2) + ob2(lm + 2) * brightness))
+                    outBytes(outPos) = CByte(Math.Min(255.0, outBytes(outPos) + glowBytes(glowPos) * brightness))
+                    outBytes(outPos + 1) = CByte(Math.Min(255.0, outBytes(outPos + 1) + glowBytes(glowPos + 1) * brightness))
+                    outBytes(outPos + 2) = CByte(Math.Min(255.0, outBytes(outPos + 2) + glowBytes(glowPos + 2) * brightness))
                 Next
             Next
-            Marshal.Copy(ob, 0, outData.Scan0, ob.Length)
+            Marshal.Copy(outBytes, 0, outData.Scan0, outBytes.Length)
         Finally
             output.UnlockBits(outData)
             overlay.UnlockBits(glowData)
@@ -705,7 +705,7 @@ Partial Public Class Form1
 
     ' Empty string when the damping edge size is a workable value, otherwise a complaint.
     Private Function DampingProblem(ByVal text As String, ByRef value As Integer) As String
-        If Not TryParseInt(text, 1, 8192, value) Then
+        If Not TryParseInt(text, 1, SceneSettings.MaxDampingEdgeSize, value) Then
             Return "Enter a whole number of pixels, 1 or more."
         End If
 
