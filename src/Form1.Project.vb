@@ -69,7 +69,7 @@ Partial Public Class Form1
         'The color boxes are created by the Designer; collect them into an array so they can be set up in loops
         _stopButtons = New Button() {btnColor1, btnCOlor2, btnColor3, btnColor4, btnColor5, btnColor6,
                                      btnColor7, btnColor8, btnColor9}
-        Debug.Assert(_stopButtons.Length = 9, "The number of Color buttons must equal ColorScheme.StopCount.")
+        Debug.Assert(_stopButtons.Length = ColorScheme.StopCount, "The number of Color buttons must equal ColorScheme.StopCount.")
 
         For Each stopButton In _stopButtons
             stopButton.UseVisualStyleBackColor = False
@@ -801,7 +801,7 @@ Partial Public Class Form1
         For Each name As String In ProjectStore.ListProjects(_settings.ProjectRoot)
             Dim folder = ProjectStore.FolderPathFor(_settings.ProjectRoot, name)
             ' Use the configuration file's date if it exists, otherwise the folder's
-            Dim configFile = Path.Combine(folder, "configuration.json")
+            Dim configFile = Path.Combine(folder, ProjectStore.ConfigFileName)
             ' A project folder without configuration.json is dated by the folder itself.
             Dim lastModified = If(File.Exists(configFile),
                                   File.GetLastWriteTime(configFile), Directory.GetLastWriteTime(folder))

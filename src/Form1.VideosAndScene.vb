@@ -149,7 +149,7 @@ Partial Public Class Form1
 
 #End Region
 
-#Region "Configuration tab - scene image"
+#Region "Output tab - video thumbnails"
 
     ' Shell thumbnail of one image through the system's image factory: a fresh bitmap owned by the
     ' caller, or Nothing when the shell has no handler for the file or it could not be rendered.
