@@ -11,40 +11,40 @@ InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>
 Friend Interface IMFSampleNative
 
     ''' <summary>
-    ''' The thirty slots before GetSampleFlags exist only to move it to its correct vtable
-    ''' offset; removing, adding or reordering any of them shifts every later call onto the
-    ''' wrong native method.
+    ''' The thirty slots before GetSampleFlags are the attribute methods that the sample interface
+    ''' inherits; they exist only to move it to its correct vtable offset, and removing, adding or
+    ''' reordering any of them shifts every later call onto the wrong native method.
     ''' </summary>
-    <PreserveSig()> Function A01() As Integer
-    <PreserveSig()> Function A02() As Integer
-    <PreserveSig()> Function A03() As Integer
-    <PreserveSig()> Function A04() As Integer
-    <PreserveSig()> Function A05() As Integer
-    <PreserveSig()> Function A06() As Integer
-    <PreserveSig()> Function A07() As Integer
-    <PreserveSig()> Function A08() As Integer
-    <PreserveSig()> Function A09() As Integer
-    <PreserveSig()> Function A10() As Integer
-    <PreserveSig()> Function A11() As Integer
-    <PreserveSig()> Function A12() As Integer
-    <PreserveSig()> Function A13() As Integer
-    <PreserveSig()> Function A14() As Integer
-    <PreserveSig()> Function A15() As Integer
-    <PreserveSig()> Function A16() As Integer
-    <PreserveSig()> Function A17() As Integer
-    <PreserveSig()> Function A18() As Integer
-    <PreserveSig()> Function A19() As Integer
-    <PreserveSig()> Function A20() As Integer
-    <PreserveSig()> Function A21() As Integer
-    <PreserveSig()> Function A22() As Integer
-    <PreserveSig()> Function A23() As Integer
-    <PreserveSig()> Function A24() As Integer
-    <PreserveSig()> Function A25() As Integer
-    <PreserveSig()> Function A26() As Integer
-    <PreserveSig()> Function A27() As Integer
-    <PreserveSig()> Function A28() As Integer
-    <PreserveSig()> Function A29() As Integer
-    <PreserveSig()> Function A30() As Integer
+    <PreserveSig()> Function GetItem() As Integer
+    <PreserveSig()> Function GetItemType() As Integer
+    <PreserveSig()> Function CompareItem() As Integer
+    <PreserveSig()> Function Compare() As Integer
+    <PreserveSig()> Function GetUINT32() As Integer
+    <PreserveSig()> Function GetUINT64() As Integer
+    <PreserveSig()> Function GetDouble() As Integer
+    <PreserveSig()> Function GetGUID() As Integer
+    <PreserveSig()> Function GetStringLength() As Integer
+    <PreserveSig()> Function GetString() As Integer
+    <PreserveSig()> Function GetAllocatedString() As Integer
+    <PreserveSig()> Function GetBlobSize() As Integer
+    <PreserveSig()> Function GetBlob() As Integer
+    <PreserveSig()> Function GetAllocatedBlob() As Integer
+    <PreserveSig()> Function GetUnknown() As Integer
+    <PreserveSig()> Function SetItem() As Integer
+    <PreserveSig()> Function DeleteItem() As Integer
+    <PreserveSig()> Function DeleteAllItems() As Integer
+    <PreserveSig()> Function SetUINT32() As Integer
+    <PreserveSig()> Function SetUINT64() As Integer
+    <PreserveSig()> Function SetDouble() As Integer
+    <PreserveSig()> Function SetGUID() As Integer
+    <PreserveSig()> Function SetString() As Integer
+    <PreserveSig()> Function SetBlob() As Integer
+    <PreserveSig()> Function SetUnknown() As Integer
+    <PreserveSig()> Function LockStore() As Integer
+    <PreserveSig()> Function UnlockStore() As Integer
+    <PreserveSig()> Function GetCount() As Integer
+    <PreserveSig()> Function GetItemByIndex() As Integer
+    <PreserveSig()> Function CopyAllItems() As Integer
 
     ''' <summary>
     ''' Members declared without parameters only hold their slots; only SetSampleTime,
