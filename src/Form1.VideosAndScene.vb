@@ -204,7 +204,7 @@ Partial Public Class Form1
         txtDampingEdgeSize.MaxLength = 4
 
         numScaleImageSource.Minimum = 0
-        numScaleImageSource.Maximum = 1000
+        numScaleImageSource.Maximum = SceneSettings.MaxImageSourceScale
     End Sub
 
     ' Fills the controls from whatever the project's scene settings currently say. The preview image is
@@ -430,13 +430,13 @@ Partial Public Class Form1
 
         ' The source is drawn into a 24 bpp bitmap first, so the loop can rely on exactly 3 bytes
         ' per pixel whatever the source format.
-        Using gray As New Bitmap(w, h, PixelFormat.Format24bppRgb)
-            Using g As Graphics = Graphics.FromImage(gray)
+        Using rgbCopy As New Bitmap(w, h, PixelFormat.Format24bppRgb)
+            Using g As Graphics = Graphics.FromImage(rgbCopy)
                 g.DrawImageUnscaled(source, 0, 0)
             End Using
 
             Dim rect As New Rectangle(0, 0, w, h)
-            Dim srcData As BitmapData = gray.LockBits(rect, ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb)
+            Dim srcData As BitmapData = rgbCopy.LockBits(rect, ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb)
             Dim glowData As BitmapData = glow.LockBits(rect, ImageLockMode.WriteOnly, PixelFormat.Format24bppRgb)
             Try
                 Dim srcStride As Integer = srcData.Stride
@@ -490,7 +490,7 @@ Partial Public Class Form1
 
                 Marshal.Copy(dst, 0, glowData.Scan0, dst.Length)
             Finally
-                gray.UnlockBits(srcData)
+                rgbCopy.UnlockBits(srcData)
                 glow.UnlockBits(glowData)
             End Try
         End Using
