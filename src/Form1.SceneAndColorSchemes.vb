@@ -101,7 +101,7 @@ Partial Public Class Form1
         'The damping edge checkbox need to be checked...update the UI state so that the Damping size variable will be displayed.
         If _loadingScene Then Return
         _scene.DampingEdgeEnabled = chkDampingEdge.Checked
-        UpdateSceneControlState() ' reveals / hides the damping-size box
+        UpdateSceneControlState() ' enables / disables the damping-size box
         MarkProjectChanged()
     End Sub
     Private Sub DampingSize_TextChanged(sender As Object, e As EventArgs) Handles txtDampingEdgeSize.TextChanged
