@@ -110,8 +110,8 @@ Partial Public Class Form1
             ' A single element, or elements that all coincide, gives a span of zero. Using 1 here
             ' avoids dividing by zero.
             If maxDist <= 0 Then maxDist = 1
-            Dim displayRadius As Single = Math.Min(width, height) * 0.7F ' plot radius in pixels
-            pixelsPerUnit = displayRadius / (maxDist * 2)
+            Dim displaySpan As Single = Math.Min(width, height) * 0.7F ' plot span in pixels
+            pixelsPerUnit = displaySpan / (maxDist * 2)
         Else
             pixelsPerUnit = 1.0F
         End If
