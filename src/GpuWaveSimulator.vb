@@ -302,7 +302,7 @@ Friend NotInheritable Class GpuWaveSimulator
             Dim oOff(_objSourceCount - 1) As Integer
             Dim oDetach(_objSourceCount - 1) As Integer
             Dim oOffBase(_objSourceCount - 1) As Integer
-            Dim oRaOff(_objSourceCount - 1) As Integer
+            Dim oOffRandomize(_objSourceCount - 1) As Integer
             ' Initial cycle anchor and random-number state (one seed per source element, from the host, once).
             Dim oAnchor(_objSourceCount - 1) As Single
             Dim oRng(_objSourceCount - 1) As Integer
@@ -321,7 +321,7 @@ Friend NotInheritable Class GpuWaveSimulator
                 oOff(i) = src.OffWidthCycles
                 oDetach(i) = src.DetachAfterStep
                 oOffBase(i) = src.OffWidthBase
-                oRaOff(i) = src.RandomizeOffWidthAmount
+                oOffRandomize(i) = src.RandomizeOffWidthAmount
                 oAnchor(i) = 0.0F
                 ' The seed must not be zero: xorshift32 maps 0 to 0 forever, so the randomized
                 ' pause width would never change.
@@ -339,7 +339,7 @@ Friend NotInheritable Class GpuWaveSimulator
             _objOffWidthBuffer = CreateIntBuffer(oOff)
             _objDetachStepBuffer = CreateIntBuffer(oDetach)
             _objOffWidthBaseBuffer = CreateIntBuffer(oOffBase)
-            _objRandomizeOffWidthAmountBuffer = CreateIntBuffer(oRaOff)
+            _objRandomizeOffWidthAmountBuffer = CreateIntBuffer(oOffRandomize)
             _objCycleAnchorBuffer = CreateFloatBuffer(oAnchor)
             _objRngStateBuffer = CreateIntBuffer(oRng)
         End If
