@@ -151,7 +151,7 @@ Partial Public Class Form1
 
 #Region "Output tab - video thumbnails"
 
-    ' Shell thumbnail of one image through the system's image factory: a fresh bitmap owned by the
+    ' Shell thumbnail of one file through the system's image factory: a fresh bitmap owned by the
     ' caller, or Nothing when the shell has no handler for the file or it could not be rendered.
     Private Shared Function GetShellThumbnail(ByVal filePath As String, ByVal width As Integer, ByVal height As Integer) As Bitmap
         Dim iid As Guid = GetType(IShellItemImageFactory).GUID
